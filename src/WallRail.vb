@@ -126,7 +126,7 @@ Public Class WallRail
             peinputs = New List(Of FilerObject)
             ' Segment data is built here only for the constructability test. CreateObjects
             ' derives its geometry again from the stored points.
-            Dim mSegmentData As List(Of Common.WallRail_SegementData) = Common.GetSegmentData(ptList)
+            Dim mSegmentData As List(Of SegementData) = Common.GetSegmentData(ptList)
             If Common.TestSegDataForConstructability(mSegmentData, Autodesk.AdvanceSteel.DotNetRoots.DatabaseAccess.AstCrtlDb.Instance) = True Then
 
                 'user point counting must be 2 otherwise Invalid input
