@@ -59,7 +59,7 @@ Public Class CreateWallMount
 	WriteOnly Property SpecialPartName As String
 		Set(value As String)
 
-			Dim strRootPath As String = Autodesk.AdvanceSteel.ASSettings.ASSettingsHandler.Instance.GetValue("HKEY_LOCAL_MACHINE\\Environment", "DataPath", "") & "\Shared\Support\Symbols\"
+			Dim strRootPath As String = System.IO.Path.Combine(Autodesk.AdvanceSteel.ASSettings.ASSettingsHandler.Instance.GetValue("HKEY_LOCAL_MACHINE\\Environment", "DataPath", ""), "Shared", "Support", "Symbols") & System.IO.Path.DirectorySeparatorChar
 			m_sBlockName = strRootPath & value
 			' The block counts as found only if the symbol file exists on disk. Otherwise
 			' Create reports failure.
