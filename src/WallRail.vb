@@ -1327,7 +1327,7 @@ Public Class WallRail
             ElseIf ((m_dOffsetFromWall <> 0.0) AndAlso (m_dRodConnectionHeight = 0.0)) Then
                 dRodLeghthAdjust = RailProfileType.GetDSTVValues.H1 / 2.0
                 dRodLeghthAdjust = If((m_dOffsetFromWall > 0.0), dRodLeghthAdjust, -dRodLeghthAdjust)
-                RetVal(0) = Common.GetPointInDirection(RetVal.First, Yaxis.Negate, dRodLeghthAdjust)
+                RetVal(0) = Common.GetPointInDirection(RetVal.First, Yaxis, dRodLeghthAdjust)
                 ' Rod length here is |OffsetFromWall| - H1/2 - |WallPlate_Offset_Z| -
                 ' thickness. With 200, 21.2, 0 and 10 that is 168.8. For a positive offset it
                 ' is negated and then applied along -Yaxis.
