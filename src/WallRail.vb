@@ -1065,15 +1065,15 @@ Public Class WallRail
                 Dim dDefaultStartValue As Double = DefRows(0)("Seg_0_StartOffset")
                 Dim dDefaultEndValue As Double = DefRows(0)("Seg_0_EndOffset")
 
-                ' This adds m_iUserPointCount entries, one more than the number of segments
-                ' that Save, Load and CreateObjects use.
-                For i As Integer = 0 To m_iUserPointCount - 1
-                    m_lstdMaxSpacing.Add(dDefaultMaxValue)
-                    m_lstdStartOffset.Add(dDefaultStartValue)
-                    m_lstdEndOffset.Add(dDefaultEndValue)
-                    m_lstiVerticalAlign.Add(1)
-                Next
                 If CheckLibEntry() Then
+                    ' This adds m_iUserPointCount entries, one more than the number of segments
+                    ' that Save, Load and CreateObjects use.
+                    For i As Integer = 0 To m_iUserPointCount - 1
+                        m_lstdMaxSpacing.Add(dDefaultMaxValue)
+                        m_lstdStartOffset.Add(dDefaultStartValue)
+                        m_lstdEndOffset.Add(dDefaultEndValue)
+                        m_lstiVerticalAlign.Add(1)
+                    Next
                     DebugUtilities.PrintMessage(AstCrtlDb.Instance.readGUI_PRP(190024), True)
                     DefaultLoaded = True
                 Else
