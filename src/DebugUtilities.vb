@@ -185,7 +185,7 @@ Module DebugUtilities
 
     ''' <summary>
     ''' This routine has the user pick a 3D polyline and returns its vertices in millimetres. If the
-    ''' pick is cancelled it returns Nothing, not an empty list.
+    ''' pick is cancelled it returns the empty list.
     ''' </summary>
     Private Function Get3DPolyLine(Ed As Editor, DBData As AstCrtlDb) As List(Of Autodesk.AdvanceSteel.Geometry.Point3d)
         Get3DPolyLine = New List(Of Autodesk.AdvanceSteel.Geometry.Point3d)
@@ -200,7 +200,7 @@ Module DebugUtilities
 
         Dim pEntityRes As PromptEntityResult = Ed.GetEntity(pEntityOpt)
 
-        If pEntityRes.Status <> PromptStatus.OK Then Return Nothing
+        If pEntityRes.Status <> PromptStatus.OK Then Exit Function
 
         Dim pKeyOpt As PromptKeywordOptions = New PromptKeywordOptions("")
         pKeyOpt.Message = vbLf & DBData.readGUI_PRP(190020)
