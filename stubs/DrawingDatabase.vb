@@ -73,10 +73,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Module
 
     Public Structure ObjectId
-        Private ReadOnly m_Id As Long
-
         Public Sub New(id As Long)
-            m_Id = id
+            OldId = id
         End Sub
 
         Public Shared ReadOnly Property Null As ObjectId
@@ -86,15 +84,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
 
         Public ReadOnly Property OldId As Long
-            Get
-                Return m_Id
-            End Get
-        End Property
 
         Friend ReadOnly Property Target As DBObject
             Get
                 Dim found As DBObject = Nothing
-                If Not DrawingObjects.All.TryGetValue(m_Id, found) Then Throw New InvalidOperationException("No drawing object has the id " & m_Id.ToString() & ".")
+                If Not DrawingObjects.All.TryGetValue(OldId, found) Then Throw New InvalidOperationException("No drawing object has the id " & OldId.ToString() & ".")
                 Return found
             End Get
         End Property
@@ -115,11 +109,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
 
         Public Shared Operator =(a As ObjectId, b As ObjectId) As Boolean
-            Return a.m_Id = b.m_Id
+            Return a.OldId = b.OldId
         End Operator
 
         Public Shared Operator <>(a As ObjectId, b As ObjectId) As Boolean
-            Return a.m_Id <> b.m_Id
+            Return a.OldId <> b.OldId
         End Operator
     End Structure
 
@@ -214,33 +208,22 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Class Line
         Inherits Entity
 
-        Private ReadOnly m_Start As Point3d, m_End As Point3d
-
         Public Sub New(startPoint As Point3d, endPoint As Point3d)
-            m_Start = startPoint
-            m_End = endPoint
+            Me.StartPoint = startPoint
+            Me.EndPoint = endPoint
         End Sub
 
         Public ReadOnly Property StartPoint As Point3d
-            Get
-                Return m_Start
-            End Get
-        End Property
-
         Public ReadOnly Property EndPoint As Point3d
-            Get
-                Return m_End
-            End Get
-        End Property
 
         Friend Overrides ReadOnly Property DxfName As String = "LINE"
 
         Friend Overrides Function Copy() As Entity
-            Return New Line(m_Start, m_End)
+            Return New Line(StartPoint, EndPoint)
         End Function
 
         Public Overrides Function ToString() As String
-            Return DxfName & " " & m_Start.ToString() & " " & m_End.ToString()
+            Return DxfName & " " & StartPoint.ToString() & " " & EndPoint.ToString()
         End Function
     End Class
 
@@ -269,17 +252,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Class PolylineVertex3d
         Inherits DBObject
 
-        Private ReadOnly m_Position As Point3d
-
         Friend Sub New(position As Point3d)
-            m_Position = position
+            Me.Position = position
         End Sub
 
         Public ReadOnly Property Position As Point3d
-            Get
-                Return m_Position
-            End Get
-        End Property
     End Class
 
     ''' <summary>A 3D polyline; enumerating it gives its vertices' ObjectIds.</summary>

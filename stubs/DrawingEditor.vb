@@ -6,42 +6,24 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Namespace Autodesk.AutoCAD.ApplicationServices
 
     Public Class Document
-        Private ReadOnly m_Database As Database
-        Private ReadOnly m_Editor As EditorInput.Editor
-
         Friend Sub New(drawing As Database)
-            m_Database = drawing
-            m_Editor = New EditorInput.Editor(drawing)
+            Database = drawing
+            Editor = New EditorInput.Editor(drawing)
         End Sub
 
         Public ReadOnly Property Database As Database
-            Get
-                Return m_Database
-            End Get
-        End Property
-
         Public ReadOnly Property Editor As EditorInput.Editor
-            Get
-                Return m_Editor
-            End Get
-        End Property
     End Class
 
     Public Class DocumentCollection
-        Private m_Active As Document
-
         Public ReadOnly Property MdiActiveDocument As Document
-            Get
-                Return m_Active
-            End Get
-        End Property
 
         ''' <summary>Reads the drawing file (the stand-in's text format) and makes it the active document.</summary>
         Public Function Open(fileName As String) As Document
             Dim drawing As New Database(False, True)
             drawing.ReadDwgFile(fileName, IO.FileShare.Read, True, "")
-            m_Active = New Document(drawing)
-            Return m_Active
+            _MdiActiveDocument = New Document(drawing)
+            Return MdiActiveDocument
         End Function
     End Class
 
@@ -114,41 +96,24 @@ Namespace Autodesk.AutoCAD.EditorInput
     End Class
 
     Public Class PromptResult
-        Private ReadOnly m_Status As PromptStatus, m_Text As String
-
         Friend Sub New(status As PromptStatus, text As String)
-            m_Status = status
-            m_Text = text
+            Me.Status = status
+            StringResult = text
         End Sub
 
         Public ReadOnly Property Status As PromptStatus
-            Get
-                Return m_Status
-            End Get
-        End Property
-
         Public ReadOnly Property StringResult As String
-            Get
-                Return m_Text
-            End Get
-        End Property
     End Class
 
     Public Class PromptEntityResult
         Inherits PromptResult
 
-        Private ReadOnly m_Id As ObjectId
-
         Friend Sub New(status As PromptStatus, id As ObjectId)
             MyBase.New(status, "")
-            m_Id = id
+            ObjectId = id
         End Sub
 
         Public ReadOnly Property ObjectId As ObjectId
-            Get
-                Return m_Id
-            End Get
-        End Property
     End Class
 
     Public Class SelectionSet
@@ -164,24 +129,14 @@ Namespace Autodesk.AutoCAD.EditorInput
     End Class
 
     Public Class PromptSelectionResult
-        Private ReadOnly m_Status As PromptStatus, m_Value As SelectionSet
+        Inherits PromptResult
 
         Friend Sub New(status As PromptStatus, value As SelectionSet)
-            m_Status = status
-            m_Value = value
+            MyBase.New(status, "")
+            Me.Value = value
         End Sub
 
-        Public ReadOnly Property Status As PromptStatus
-            Get
-                Return m_Status
-            End Get
-        End Property
-
         Public ReadOnly Property Value As SelectionSet
-            Get
-                Return m_Value
-            End Get
-        End Property
     End Class
 
     ''' <summary>Keeps the entities whose type fits every DxfCode.Start value.</summary>

@@ -3,10 +3,8 @@
 Namespace Autodesk.AutoCAD.Geometry
 
     Public Structure Tolerance
-        Private ReadOnly m_EqualPoint As Double
-
         Friend Sub New(equalPoint As Double)
-            m_EqualPoint = equalPoint
+            Me.EqualPoint = equalPoint
         End Sub
 
         Public Shared ReadOnly Property [Global] As Tolerance
@@ -16,52 +14,32 @@ Namespace Autodesk.AutoCAD.Geometry
         End Property
 
         Public ReadOnly Property EqualPoint As Double
-            Get
-                Return m_EqualPoint
-            End Get
-        End Property
     End Structure
 
     Public Structure Point3d
-        Private ReadOnly m_X As Double, m_Y As Double, m_Z As Double
-
         Public Sub New(x As Double, y As Double, z As Double)
-            m_X = x
-            m_Y = y
-            m_Z = z
+            Me.X = x
+            Me.Y = y
+            Me.Z = z
         End Sub
 
         Public ReadOnly Property X As Double
-            Get
-                Return m_X
-            End Get
-        End Property
-
         Public ReadOnly Property Y As Double
-            Get
-                Return m_Y
-            End Get
-        End Property
-
         Public ReadOnly Property Z As Double
-            Get
-                Return m_Z
-            End Get
-        End Property
 
         ''' <summary>The coordinate 0 (X), 1 (Y) or 2 (Z).</summary>
         Default Public ReadOnly Property Item(index As Integer) As Double
             Get
-                Return {m_X, m_Y, m_Z}(index)
+                Return {X, Y, Z}(index)
             End Get
         End Property
 
         Public Function IsEqualTo(other As Point3d, tol As Tolerance) As Boolean
-            Return Math.Sqrt((m_X - other.X) ^ 2 + (m_Y - other.Y) ^ 2 + (m_Z - other.Z) ^ 2) <= tol.EqualPoint
+            Return Math.Sqrt((X - other.X) ^ 2 + (Y - other.Y) ^ 2 + (Z - other.Z) ^ 2) <= tol.EqualPoint
         End Function
 
         Public Overrides Function ToString() As String
-            Return New Autodesk.AdvanceSteel.Geometry.Point3d(m_X, m_Y, m_Z).ToString()
+            Return New Autodesk.AdvanceSteel.Geometry.Point3d(X, Y, Z).ToString()
         End Function
     End Structure
 

@@ -307,28 +307,18 @@ Namespace Autodesk.AdvanceSteel.Geometry
     ''' <summary>Arc data of a polyline vertex; a radius of 0 means no arc.</summary>
     Public Class VertexInfo
         Friend ReadOnly Radius As Double
-        Private ReadOnly m_Center As Point3d, m_Normal As Vector3d
 
         Public Sub New()
         End Sub
 
         Public Sub New(radius As Double, center As Point3d, normal As Vector3d)
             Me.Radius = radius
-            m_Center = New Point3d(center)
-            m_Normal = New Vector3d(normal)
+            Me.Center = New Point3d(center)
+            Me.Normal = New Vector3d(normal)
         End Sub
 
         Public ReadOnly Property Center As Point3d
-            Get
-                Return m_Center
-            End Get
-        End Property
-
         Public ReadOnly Property Normal As Vector3d
-            Get
-                Return m_Normal
-            End Get
-        End Property
     End Class
 
     Public Class Polyline3d

@@ -135,35 +135,25 @@ Namespace Autodesk.AdvanceSteel.Profiles
     End Class
 
     Public Class DSTVValues
-        Private ReadOnly m_H1 As Double
-
         Friend Sub New(h1 As Double)
-            m_H1 = h1
+            Me.H1 = h1
         End Sub
 
         Public ReadOnly Property H1 As Double
-            Get
-                Return m_H1
-            End Get
-        End Property
     End Class
 
     ''' <summary>A profile of the library; a profile the library lacks has an empty RunName and no size.</summary>
     Public Class ProfileType
-        Private ReadOnly m_RunName As String, m_H1 As Double
+        Private ReadOnly m_H1 As Double
         Friend ReadOnly Width As Double
 
         Friend Sub New(runName As String, h1 As Double, width As Double)
-            m_RunName = runName
+            Me.RunName = runName
             m_H1 = h1
             Me.Width = width
         End Sub
 
         Public ReadOnly Property RunName As String
-            Get
-                Return m_RunName
-            End Get
-        End Property
 
         Public Function GetDSTVValues() As DSTVValues
             Return New DSTVValues(m_H1)
