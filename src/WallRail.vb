@@ -1101,7 +1101,7 @@ Public Class WallRail
             m_dWallPlate_Length_X = 110.0
             m_dWallPlate_Offset_X = 0.0
             m_dWallPlate_Offset_Y = 0.0
-            m_dWallPlate_Offset_Y = 0.0
+            m_dWallPlate_Offset_Z = 0.0
             m_iCornerPrep = 3
             m_dCornerPrepValue = 10.0
 
