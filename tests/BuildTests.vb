@@ -138,7 +138,7 @@ Public Class BuildTests
     <Fact>
     Public Sub BracketSymbolIsInsertedOnceThenReused()
         Dim rule As WallRail = Nothing
-        Dim joint = Placed(rule)
+        Dim joint = Place("0,0,0 2000,0,0", rule)
         rule.m_iWallPlateType = 100
         OnConsole("", Sub() rule.CreateObjects())
         Dim block As ObjectId
@@ -153,7 +153,7 @@ Public Class BuildTests
     <Fact>
     Public Sub MissingSymbolIsReportedAndNoSpecialPartIsBuilt()
         Dim rule As WallRail = Nothing
-        Dim joint = Placed(rule)
+        Dim joint = Place("0,0,0 2000,0,0", rule)
         rule.m_iWallPlateType = 100
         Dim root As String = Directory.CreateTempSubdirectory().FullName, said As String
         Try
@@ -202,19 +202,6 @@ Public Class BuildTests
         Common.GetWallPlateSpacingCount(New Point3d(100, 0, 0), New Point3d(100 + length * 0.6, 0, length * 0.8), startOffset, endOffset, maxSpacing, actualSpacing, count)
         Assert.Equal((brackets, spacing), (count, Math.Round(actualSpacing, 6)))
     End Sub
-
-    ''' <summary>The joint placed on a straight 2000 mm path with the start values, not built yet.</summary>
-    Private Shared Function Placed(ByRef rule As WallRail) As HostJoint
-        OpenDrawing("INSUNITS 4", "3DPOLY 0,0,0 2000,0,0")
-        Dim joint = NewJoint(rule), placing = rule
-        OnConsole("Polyline" & vbLf & "1" & vbLf & "No" & vbLf, Sub() placing.Query(Nothing))
-        Return joint
-    End Function
-
-    ''' <summary>What the joint received, as Build gives it.</summary>
-    Private Shared Function Model(joint As HostJoint) As List(Of String)
-        Return joint.CreatedObjects.Select(Function(c) c.JointTransferId & ": " & c.CreatedObject.ToString()).ToList()
-    End Function
 
     ''' <summary>The model with object ids named by transfer id and the role left out, e.g.
     ''' "Weld#0: WeldPoint #14 Role=Weld ... Connects=#11 #13" reads "Weld#0: WeldPoint ... Connects=grabrail#1 grabrail#3".</summary>

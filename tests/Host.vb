@@ -44,14 +44,32 @@ Friend Module Host
     End Function
 
     ''' <summary>
-    ''' Places the joint on a 3D polyline through the points ("x,y,z" in mm), with the start values,
-    ''' then edits (name, value pairs) through the filer and rebuilds. Gives "transfer id: report" lines.
+    ''' Places the joint on a 3D polyline through the points ("x,y,z" in mm): Query with the answers, the
+    ''' start values from the data root (src/Data, or dataRoot when given). Said is what Query printed.
+    ''' </summary>
+    Friend Function Place(points As String, ByRef rule As WallRail, Optional ByRef said As String = Nothing,
+                          Optional dataRoot As String = Nothing) As HostJoint
+        OpenDrawing("INSUNITS 4", "3DPOLY " & points)
+        If dataRoot IsNot Nothing Then Environment.SetEnvironmentVariable("DataPath", dataRoot)
+        Dim placing As WallRail = Nothing
+        Dim joint As HostJoint = NewJoint(placing)
+        said = OnConsole("Polyline" & vbLf & "1" & vbLf & "No" & vbLf, Sub() placing.Query(Nothing))
+        rule = placing
+        Return joint
+    End Function
+
+    ''' <summary>What the joint received: "JointTransferId: report" lines.</summary>
+    Friend Function Model(joint As HostJoint) As List(Of String)
+        Return joint.CreatedObjects.Select(Function(c) c.JointTransferId & ": " & c.CreatedObject.ToString()).ToList()
+    End Function
+
+    ''' <summary>
+    ''' Places the joint with the start values, then edits (name, value pairs) through the filer and
+    ''' rebuilds. Gives the model.
     ''' </summary>
     Friend Function Build(points As String, ParamArray edits As Object()) As List(Of String)
-        OpenDrawing("INSUNITS 4", "3DPOLY " & points)
         Dim rule As WallRail = Nothing
-        Dim joint As HostJoint = NewJoint(rule)
-        OnConsole("Polyline" & vbLf & "1" & vbLf & "No" & vbLf, Sub() rule.Query(Nothing))
+        Dim joint As HostJoint = Place(points, rule)
         Dim filer As New HostFiler()
         rule.Save(filer)
         For i = 0 To edits.Length - 2 Step 2
@@ -59,7 +77,7 @@ Friend Module Host
         Next
         rule.Load(filer)
         OnConsole("", Sub() rule.CreateObjects())
-        Return joint.CreatedObjects.Select(Function(c) c.JointTransferId & ": " & c.CreatedObject.ToString()).ToList()
+        Return Model(joint)
     End Function
 
     ''' <summary>What model space holds: "handle report" for each entity left.</summary>

@@ -6,11 +6,15 @@ Imports Autodesk.AdvanceSteel.DotNetRoots.DatabaseAccess
 
 Public Class SettingsTests
 
+    ''' <summary>Three points: two segments.</summary>
+    Private Const Path3 As String = "0,0,0 2000,0,0 2000,3000,0"
+
     ''' <summary>Job 4: with both profiles in the library the 'Default' row gives the start values.</summary>
     <Fact>
     Public Sub StartValuesComeFromTheDefaultRow()
         Dim rule As WallRail = Nothing
-        Dim said = Placed(rule)
+        Dim said As String = Nothing
+        Place(Path3, rule, said)
         Dim filer As New HostFiler()
         rule.Save(filer)
         Assert.Contains(AstCrtlDb.Instance.readGUI_PRP(190024), said)
@@ -30,7 +34,8 @@ Public Class SettingsTests
                             End Sub)
         Try
             Dim rule As WallRail = Nothing
-            Dim said = Placed(rule, root)
+            Dim said As String = Nothing
+            Place(Path3, rule, said, root)
             Dim filer As New HostFiler()
             rule.Save(filer)
             Assert.Contains(AstCrtlDb.Instance.readGUI_PRP(197035), said)
@@ -50,7 +55,7 @@ Public Class SettingsTests
     <Fact>
     Public Sub RulePagesNameTheSavedItems()
         Dim rule As WallRail = Nothing
-        Placed(rule)
+        Place(Path3, rule)
         Dim filer As New HostFiler()
         rule.Save(filer)
         Dim builder As New HostRuleUIBuilder()
@@ -94,7 +99,7 @@ Public Class SettingsTests
     <Fact>
     Public Sub Version2RoundTripKeepsEveryItem()
         Dim rule As WallRail = Nothing
-        Placed(rule)
+        Place(Path3, rule)
         rule.m_dRodWeldSize = 4 : rule.m_dOffsetFromWall = -180 : rule.m_iConPerpToRail = 1 : rule.m_iWallPlateType = 100
         rule.m_dWallPlateThickness = 12 : rule.m_dWallPlate_Offset_X = 5 : rule.m_dWallPlate_Offset_Y = 6 : rule.m_dWallPlate_Offset_Z = 7
         rule.m_iHolePattern = 2 : rule.m_dHolePattern_Rotation = 30 : rule.m_iSegmentIndex = 1
@@ -127,16 +132,6 @@ Public Class SettingsTests
         rule.Load(filer)
         Assert.Equal({dy, rotation}, {rule.m_dHolePattern_DY, rule.m_dHolePattern_Rotation})
     End Sub
-
-    ''' <summary>Places a joint on a three point path (two segments); DataPath is set to the root when one is given.</summary>
-    Private Shared Function Placed(ByRef rule As WallRail, Optional root As String = Nothing) As String
-        OpenDrawing("INSUNITS 4", "3DPOLY 0,0,0 2000,0,0 2000,3000,0")
-        If root IsNot Nothing Then Environment.SetEnvironmentVariable("DataPath", root)
-        Dim placing As WallRail = Nothing
-        NewJoint(placing)
-        rule = placing
-        Return OnConsole("Polyline" & vbLf & "1" & vbLf & "No" & vbLf, Sub() placing.Query(Nothing))
-    End Function
 
     Private Shared Function Items(filer As IFiler, ParamArray names As String()) As String
         Return String.Join(" ", names.Select(Function(n) n & "=" & Convert.ToString(filer.ReadItem(n), CultureInfo.InvariantCulture)))
