@@ -799,7 +799,6 @@ Public Module Common
                         TestSegDataForConstructability = True
                     ElseIf Index <> 0 AndAlso (Index = SegData.Count - 1) Then
                         If (SegData(Index - 1).Alignment = WallRail_SegementData.HR_Seg_Align_Horizontal Or SegData(Index - 1).Alignment = WallRail_SegementData.HR_Seg_Align_Vertical) Then
-                            TestSegDataForConstructability = True
                             ' Message 190026 is printed when an adjacent horizontal segment is
                             ' parallel in plan to the diagonal. It does not change the result.
                             If (SegData(Index - 1).Alignment = WallRail_SegementData.HR_Seg_Align_Horizontal AndAlso SegData(Index - 1).FlatWorldVector.IsParallelTo(MySeg.FlatWorldVector, New Tol(0.001, 0.001))) Then
@@ -812,7 +811,6 @@ Public Module Common
                         End If
                     ElseIf Index = 0 AndAlso (Index < (SegData.Count - 1)) Then
                         If (SegData(Index + 1).Alignment = WallRail_SegementData.HR_Seg_Align_Horizontal Or SegData(Index + 1).Alignment = WallRail_SegementData.HR_Seg_Align_Vertical) Then
-                            TestSegDataForConstructability = True
                             If (SegData(Index + 1).Alignment = WallRail_SegementData.HR_Seg_Align_Horizontal AndAlso SegData(Index + 1).FlatWorldVector.IsParallelTo(MySeg.FlatWorldVector, New Tol(0.001, 0.001))) Then
                                 DebugUtilities.PrintMessage(DBData.readGUI_PRP(190026), True)
                             End If
@@ -822,7 +820,6 @@ Public Module Common
                         End If
                     Else
                         If (SegData(Index - 1).Alignment = WallRail_SegementData.HR_Seg_Align_Horizontal Or SegData(Index - 1).Alignment = WallRail_SegementData.HR_Seg_Align_Vertical) AndAlso (SegData(Index + 1).Alignment = WallRail_SegementData.HR_Seg_Align_Horizontal Or SegData(Index + 1).Alignment = WallRail_SegementData.HR_Seg_Align_Vertical) Then
-                            TestSegDataForConstructability = True
                             If (SegData(Index + 1).Alignment = WallRail_SegementData.HR_Seg_Align_Horizontal AndAlso SegData(Index + 1).FlatWorldVector.IsParallelTo(MySeg.FlatWorldVector, New Tol(0.001, 0.001))) Then
                                 DebugUtilities.PrintMessage(DBData.readGUI_PRP(190026), True)
                             End If

@@ -58,11 +58,12 @@ Public Class PathTests
         Assert.Equal({"(0,0,0)", "(1000,0,0)", "(2000,0,500)"}, InputPoints(joint))
     End Sub
 
-    ''' <summary>The constructability rule on its own: lone diagonal, diagonal between level and vertical, two diagonals, diagonal in line with a level one.</summary>
+    ''' <summary>The constructability rule on its own: lone diagonal, diagonal between level and vertical, two diagonals, a failing diagonal before a passing one, diagonal in line with a level one.</summary>
     <Theory>
     <InlineData("0,0,0 1000,0,500", True, 0)>
     <InlineData("0,0,0 1000,0,0 2000,1000,500 2000,1000,1500", True, 0)>
     <InlineData("0,0,0 1000,0,500 1000,1000,1000", False, 190027)>
+    <InlineData("0,0,0 1000,0,500 1000,1000,1000 2000,1000,1000 2000,2000,1500", False, 190027)>
     <InlineData("0,0,0 1000,0,500 2000,0,500", True, 190026)>
     Public Sub ConstructabilityRuleChecksTheNeighboursOfDiagonals(points As String, expected As Boolean, messageId As Integer)
         OpenDrawing("INSUNITS 4")
