@@ -1,7 +1,7 @@
 ' The start: does the host's part for the wall rail joint, on the stand-in host in stubs/. It opens
 ' the drawing named by the first argument, places the joint (Query asks on the console), shows the
-' dialog pages with the current values, takes edits (Name=value, one a line, until an empty line),
-' rebuilds the joint and lists what it created.
+' dialog pages with the current values, the selectors' shapes and tables, takes edits (Name=value,
+' one a line, until an empty line), rebuilds the joint and lists what it created.
 Imports Autodesk.AdvanceSteel.CADAccess
 Imports Autodesk.AdvanceSteel.ConstructionTypes
 Imports Autodesk.AdvanceSteel.DotNetRoots.DatabaseAccess
@@ -36,11 +36,12 @@ Module Program
         Dim builder As New HostRuleUIBuilder()
         rule.GetRulePages(builder)
         Console.WriteLine()
-        Console.WriteLine("== " & AstCrtlDb.Instance.readUPS_PRP(builder.SheetPromptId) & " ==")
+        Console.WriteLine("== " & AstCrtlDb.Instance.readUPS_PRP(builder.SheetPromptId) & " (" & rule.GetTableName() & ") ==")
         For Each page In builder.Pages
             Console.WriteLine("[" & AstCrtlDb.Instance.readUPS_PRP(page.TitleId) & "]")
             For Each control In page.Controls
                 Console.WriteLine("  " & control.Label & ": " & control.Name & " = " & Shown(filer.ReadItem(control.Name)) &
+                                  If(control.Options Is Nothing OrElse control.Options.Length = 0, "", "  (shapes " & String.Join(", ", control.Options) & ")") &
                                   If(control.Table Is Nothing, "", "  (table " & control.Table & ")"))
             Next
         Next

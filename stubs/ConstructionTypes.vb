@@ -106,7 +106,6 @@ Namespace Autodesk.AdvanceSteel.ConstructionTypes
             Public Property Kind As String
             Public Property Label As String
             Public Property Name As String
-            Public Property ValueType As Type
             Public Property Table As String
             Public Property Options As String()
         End Class
@@ -121,9 +120,8 @@ Namespace Autodesk.AdvanceSteel.ConstructionTypes
             Return Pages.Count - 1
         End Function
 
-        Private Sub Add(page As Integer, kind As String, label As String, name As String, Optional valueType As Type = Nothing,
-                        Optional table As String = Nothing, Optional options As String() = Nothing)
-            Pages(page).Controls.Add(New Control With {.Kind = kind, .Label = label, .Name = name, .ValueType = valueType, .Table = table, .Options = options})
+        Private Sub Add(page As Integer, kind As String, label As String, name As String, Optional table As String = Nothing, Optional options As String() = Nothing)
+            Pages(page).Controls.Add(New Control With {.Kind = kind, .Label = label, .Name = name, .Table = table, .Options = options})
         End Sub
 
         Public Sub AddSelector(page As Integer, selectorType As IRuleUIBuilder.eSelectorType, label As String, name As String, options As String()) Implements IRuleUIBuilder.AddSelector
@@ -131,19 +129,19 @@ Namespace Autodesk.AdvanceSteel.ConstructionTypes
         End Sub
 
         Public Sub AddTextBox(page As Integer, label As String, name As String, valueType As Type) Implements IRuleUIBuilder.AddTextBox
-            Add(page, "TextBox", label, name, valueType)
+            Add(page, "TextBox", label, name)
         End Sub
 
         Public Sub AddTextBox(page As Integer, label As String, name As String, valueType As Type, unitType As Unit.eUnitType) Implements IRuleUIBuilder.AddTextBox
-            Add(page, "TextBox", label, name, valueType)
+            Add(page, "TextBox", label, name)
         End Sub
 
         Public Sub AddCheckBox(page As Integer, label As String, name As String) Implements IRuleUIBuilder.AddCheckBox
-            Add(page, "CheckBox", label, name, GetType(Integer))
+            Add(page, "CheckBox", label, name)
         End Sub
 
         Public Sub AddSelectorCustom(page As Integer, label As String, name As String, tableName As String) Implements IRuleUIBuilder.AddSelectorCustom
-            Add(page, "Custom", label, name, GetType(Integer), tableName)
+            Add(page, "Custom", label, name, tableName)
         End Sub
 
         ''' <summary>One Anchor control for each of the five item names.</summary>
