@@ -19,9 +19,10 @@ Public Class BuildTests
     End Sub
 
     ''' <summary>
-    ''' Job 7, AsPolyBeam 0 (no supports: the start offsets lie past the runs). Radius 200: legs between the tangent
-    ''' points 200 from the offset corner (2200,-200), the bent piece through the arc's middle, a weld at each of its
-    ''' ends. Radius 0: two members meeting at the corner, cut there on the mitre plane, welded to the one before.
+    ''' Job 7, AsPolyBeam 0. Radius 200: legs between the tangent points 200 from the offset corner (2200,-200), the
+    ''' bent piece through the arc's middle, a weld at each of its ends. Radius 0: two members meeting at the corner,
+    ''' cut there on the mitre plane, welded to the one before. One support 300 from each leg's start (the end offsets
+    ''' leave no room for a second): its rod is welded to the member of its own leg.
     ''' </summary>
     <Theory>
     <InlineData(200.0, "grabrail#1: StraightBeam Profile=CHS 42.4x2.0 Points=(0,-200,0) (2000,-200,0)|" &
@@ -35,9 +36,11 @@ Public Class BuildTests
         "Feature#1: BeamShortening End=kStart Point=(2200,-200,0) Normal=(-0.707,-0.707,0)|" &
         "Weld#0: WeldPoint Type=3 Thickness=3 Point=(2200,-200,0) Connects=grabrail#1 grabrail#2")>
     Public Sub RailPerSegmentIsBentOrMitredAtTheCorner(radius As Double, expected As String)
-        Dim model = Build("0,0,0 2000,0,0 2000,2000,0", "AsPolyBeam", 0, "StandardBendRadius", radius,
-                          "Seg_0_StartOffset", 5000.0, "Seg_1_StartOffset", 5000.0)
-        Assert.Equal(expected.Split("|"c), Named(model))
+        Dim model = Named(Build("0,0,0 2000,0,0 2000,2000,0", "AsPolyBeam", 0, "StandardBendRadius", radius,
+                                "Seg_0_EndOffset", 5000.0, "Seg_1_EndOffset", 5000.0))
+        Assert.Equal(expected.Split("|"c), model.Where(Function(line) Not Regex.IsMatch(line, "Typical_Lacing|Plate|Anchor")))
+        Assert.Equal({"(300,-200,-21.2) Connects=grabrail#1 Typical_Lacing#0", "(2200,100,-21.2) Connects=grabrail#2 Typical_Lacing#2"},
+                     model.Where(Function(line) Regex.IsMatch(line, "Connects=grabrail#\d+ Typical_Lacing")).Select(Function(line) line.Substring(line.IndexOf("Point=") + 6)))
     End Sub
 
     ''' <summary>Job 8, a right turn: the rail 200 off the wall on the inside of the corner, offset corner (2800,-200),
@@ -77,7 +80,6 @@ Public Class BuildTests
     <InlineData("500,0,0", 0.0, -150.0, 0, "(300,0,21.2) (300,0,140) Arcs=", "Plane=(300,0,140) Normal=(0,0,1)")>
     <InlineData("4000,0,3000", 0.0, 150.0, 0, "(240,0,153.5) (240,0,40) Arcs=", "Plane=(240,0,40) Normal=(0,0,-1)")>
     <InlineData("4000,0,3000", 0.0, 150.0, 1, "(252.72,0,163.04) (324,0,68) Arcs=", "Plane=(324,0,68) Normal=(0.6,0,-0.8)")>
-    <InlineData("500,0,0", 200.0, 150.0, 0, "(300,-200,-21.2) (300,-200,-110) (300,-160,-150) (300,-10,-150) Arcs=R40(300,-160,-110)", "Plane=(300,-10,50) Normal=(0,1,0)")>
     <InlineData("500,0,0", -200.0, 150.0, 0, "(300,200,-21.2) (300,200,-110) (300,160,-150) (300,10,-150) Arcs=R40(300,160,-110)", "Plane=(300,10,50) Normal=(0,-1,0)")>
     <InlineData("4000,0,3000", 200.0, 150.0, 0, "(240,-200,153.5) (240,-200,70) (240,-160,30) (240,-10,30) Arcs=R40(240,-160,70)", "Plane=(120,-10,190) Normal=(0,1,0)")>
     <InlineData("4000,0,3000", 200.0, 150.0, 1, "(252.72,-200,163.04) (306,-200,92) (330,-160,60) (330,-10,60) Arcs=R40(306,-160,92)", "Plane=(210,-10,220) Normal=(0,1,0)")>
@@ -90,11 +92,10 @@ Public Class BuildTests
     ''' <summary>
     ''' Plates 110 along the rail by 150 about the rod's end (300,-10,-150): a rectangle (type 0), a 110 square rounded
     ''' to a circle by four fillets of 55 whatever the CornerPrep (type 1), a triangle on a 110 base (type 2);
-    ''' CornerPrep 0 to 2 put that fillet type of CornerPrepValue 15 on every corner, 3 none.
+    ''' CornerPrep 0 to 2 put that fillet type of CornerPrepValue 15 on every corner (3, none, is the supports test's plate).
     ''' </summary>
     <Theory>
     <InlineData(0, 0, "(355,-10,-75) (245,-10,-75) (245,-10,-225) (355,-10,-225)", 4, 15, 0)>
-    <InlineData(0, 3, "(355,-10,-75) (245,-10,-75) (245,-10,-225) (355,-10,-225)", 0, 0, 0)>
     <InlineData(1, 2, "(355,-10,-95) (245,-10,-95) (245,-10,-205) (355,-10,-205)", 4, 55, 0)>
     <InlineData(2, 1, "(355,-10,-225) (245,-10,-225) (300,-10,-75)", 3, 15, 1)>
     Public Sub PlateTakesItsShapeAndCornerFillets(plateType As Integer, cornerPrep As Integer, corners As String, fillets As Integer, radius As Integer, filletType As Integer)
@@ -188,19 +189,14 @@ Public Class BuildTests
                      Named(Build("0,0,0 500,0,0", "WallPlateType", plateType, "OffsetFromWall", offset)))
     End Sub
 
-    ''' <summary>The spacing rule: MaxSpacing 0 gives the two end brackets; no room between the offsets gives one at
-    ''' the start offset while it lies on the run, else none; otherwise room \ MaxSpacing + 2 brackets evenly.</summary>
-    <Theory>
-    <InlineData(2000.0, 300.0, 300.0, 0.0, 2, 1400.0)>
-    <InlineData(500.0, 300.0, 300.0, 1800.0, 1, 300.0)>
-    <InlineData(500.0, 600.0, 300.0, 1800.0, 0, 600.0)>
-    <InlineData(5000.0, 100.0, 100.0, 1000.0, 6, 960.0)>
-    Public Sub WallPlateSpacingCountFitsTheBracketsBetweenTheOffsets(length As Double, startOffset As Double, endOffset As Double,
-                                                                     maxSpacing As Double, brackets As Integer, spacing As Double)
+    ''' <summary>The spacing rule: MaxSpacing 0 gives the two end brackets, the room between the offsets apart (the
+    ''' other branches are taken by the build tests: one bracket on a short run, none past the run, room \ MaxSpacing + 2).</summary>
+    <Fact>
+    Public Sub WallPlateSpacingCountFitsTheBracketsBetweenTheOffsets()
         Dim actualSpacing As Double, count As Integer
         ' Along a 3:4 slope, so the run is the distance between the points.
-        Common.GetWallPlateSpacingCount(New Point3d(100, 0, 0), New Point3d(100 + length * 0.6, 0, length * 0.8), startOffset, endOffset, maxSpacing, actualSpacing, count)
-        Assert.Equal((brackets, spacing), (count, Math.Round(actualSpacing, 6)))
+        Common.GetWallPlateSpacingCount(New Point3d(100, 0, 0), New Point3d(1300, 0, 1600), 300.0, 300.0, 0.0, actualSpacing, count)
+        Assert.Equal((2, 1400.0), (count, Math.Round(actualSpacing, 6)))
     End Sub
 
     ''' <summary>The model with object ids named by transfer id and the role left out, e.g.

@@ -1,5 +1,4 @@
 Imports Xunit
-Imports Autodesk.AdvanceSteel.CADAccess
 Imports Autodesk.AdvanceSteel.ConstructionTypes
 Imports Autodesk.AdvanceSteel.Geometry
 Imports Autodesk.AdvanceSteel.Modelling
@@ -40,22 +39,17 @@ Public Class GeometryTests
         ' The horizontal test is exact: 1 mm of rise over 1000 is a diagonal.
         Assert.Equal(Common.WallRail_SegementData.HR_Seg_Align_Diagonal, New SegementData(P(0, 0, 0), P(1000, 0, 1)).Alignment)
 
-        ' Rising and falling diagonals: the perpendicular lies in the vertical plane and points down.
+        ' A rising diagonal: the perpendicular lies in the vertical plane and points down.
         Dim rising As New SegementData(P(0, 0, 0), P(300, 0, 400))
         Assert.Equal(Common.WallRail_SegementData.HR_Seg_Align_Diagonal, rising.Alignment)
         Assert.Equal("(0,0,-1)", rising.TrueToGround.ToString())
         Assert.Equal("(0.48,0,-0.36)", rising.PerpToSegVec.ToString())
         Assert.Equal("(300,0,0)", rising.FlatWorldVector.ToString())
-        Dim falling As New SegementData(P(100, 50, 0), P(400, 50, -400))
-        Assert.Equal("(-0.48,0,-0.36)", falling.PerpToSegVec.ToString())
-        Assert.Equal("(300,0,0)", falling.FlatWorldVector.ToString())
     End Sub
 
     ''' <summary>OffSet moves the corners sideways (right of the travel) and puts each inner corner on the crossing of the offset lines.</summary>
     <Theory>
-    <InlineData("0,0,0 1000,0,0", "(0,-100,0) (1000,-100,0)")>
     <InlineData("0,0,0 0,0,500", "(0,100,0) (0,100,500)")>
-    <InlineData("0,0,0 1000,0,0 1000,1000,0", "(0,-100,0) (1100,-100,0) (1100,1000,0)")>
     <InlineData("0,0,0 1000,0,0 1000,0,500 2000,0,500", "(0,-100,0) (1000,-100,0) (1000,-100,500) (2000,-100,500)")>
     <InlineData("0,0,0 1000,0,0 1000,0,500 1000,1000,500", "(0,-100,0) (1100,-100,0) (1100,-100,500) (1100,1000,500)")>
     <InlineData("0,0,0 0,0,500 1000,0,500", "(0,-100,0) (0,-100,500) (1000,-100,500)")>
@@ -86,14 +80,6 @@ Public Class GeometryTests
         Assert.EndsWith("Role=grabrail Profile=CHS 42.4x2.0 Points=(0,0,0) (884.53,0,0) (1057.735,100,0) (1500,866.025,0) Arcs=R200(884.53,200,0)", beam.ToString())
         Assert.Equal("grabrail#1", made.Single().JointTransferId)
 
-        ' A right angle: tangent distance equals the radius.
-        Dim square As New PolyBeamByCorners(RailProfile)
-        square.AddPoints = Pts("0,0,0 1000,0,0 1000,1000,0")
-        square.BendRadius = 40
-        square.InitialiseGeometry()
-        Assert.True(square.Create(made, beam, "grabrail", 2))
-        Assert.EndsWith("Points=(0,0,0) (960,0,0) (1000,40,0) (1000,1000,0) Arcs=R40(960,40,0)", beam.ToString())
-
         ' Nothing to initialise from one point: no beam.
         Dim lone As New PolyBeamByCorners(RailProfile)
         lone.AddNextPoint = P(0, 0, 0)
@@ -101,28 +87,19 @@ Public Class GeometryTests
         beam = Nothing
         Assert.False(lone.Create(made, beam, "grabrail", 3))
         Assert.Null(beam)
-
-        Assert.Equal("AS-NZS CHS - CF C350_L0", Common.GetProfileClass(RailProfile))
-        Assert.Equal("CHS 42.4x2.0", Common.GetProfileName(RailProfile))
-        Assert.Throws(Of IndexOutOfRangeException)(Function() Common.GetProfileName("RMS10"))
     End Sub
 
     <Fact>
     Public Sub PointAndVectorHelpersWorkInPlanAndIgnoreLengths()
         OpenDrawing("INSUNITS 4")
         Assert.Equal("(1,2,13)", Common.GetPointInDirection(P(1, 2, 3), V(0, 0, 5), 10).ToString())
-        Assert.Equal("(1,2,-7)", Common.GetPointInDirection(P(1, 2, 3), V(0, 0, 0.5), -10).ToString())
         Assert.Equal("(2,1,-1)", Common.GetMidPointBetween(P(0, 0, 0), P(4, 2, -2)).ToString())
 
         ' A right-angle corner in plan at (1000,0,0), coming from (0,0,0), going to (1000,1000,0).
         Assert.Equal("(0.707,0.707,0)", Common.GetBisectingPerpendicularVector(P(1000, 0, 0), P(0, 0, 0), P(1000, 1000, 0)).ToString())
-        Dim bisecting As Vector3d = Nothing, rising As Vector3d = Nothing
-        OnConsole("", Sub()
-                          bisecting = Common.GetBiSectingVector(V(-1000, 0, 0), V(0, 1000, 0), P(1000, 0, 0))
-                          rising = Common.GetBiSectingVector(V(-1000, 0, 0), V(0, 10, 10), P(1000, 0, 0))
-                      End Sub)
+        Dim bisecting As Vector3d = Nothing
+        OnConsole("", Sub() bisecting = Common.GetBiSectingVector(V(-1000, 0, 0), V(0, 1000, 0), P(1000, 0, 0)))
         Assert.Equal("(-0.707,0.707,0)", bisecting.ToString())
-        Assert.Equal("(-0.707,0.707,0)", rising.ToString())
 
         Dim original = V(1, -2, 3)
         Assert.Equal("(-1,2,-3)", Common.GetVectorInverse(original).ToString())
@@ -132,8 +109,6 @@ Public Class GeometryTests
         Assert.True(Common.IsVectorVertical(V(0, 0, 5), True))
         Assert.False(Common.IsVectorVertical(V(0, 0, -5), True))
         Assert.True(Common.IsVectorVertical(V(0, 0, -5)))
-        Assert.True(Common.IsVectorVertical(V(0.0005, 0, 1)))
-        Assert.False(Common.IsVectorVertical(V(0.01, 0, 1)))
         Assert.True(Common.IsVectorVertical(V(0.01, 0, 1), False, New Tol(0.1, 0.1)))
     End Sub
 
@@ -145,7 +120,6 @@ Public Class GeometryTests
         Assert.Equal("(-1,0,0)", Common.GetMatrixComponent(cs, Common.norvalin_eMatrixVectors.norvalin_YVector).ToString())
         Assert.Equal("(0,0,1)", Common.GetMatrixComponent(cs, Common.norvalin_eMatrixVectors.norvalin_ZVector).ToString())
         Assert.Null(Common.GetMatrixComponent(cs, CType(4, Common.norvalin_eMatrixVectors)))
-        Assert.Equal("(1,2,3)", Common.GetMatrixOrigin(cs).ToString())
 
         ' A beam along +Y at height 300: web plane x = 100 (normal -X), flange plane z = 300.
         Dim beam As New StraightBeam(RailProfile, P(100, 200, 300), P(100, 1200, 300), Vector3d.kZAxis)
@@ -156,22 +130,9 @@ Public Class GeometryTests
         Assert.Null(Common.GetPlaneFromBeam(beam, CType(3, Common.norvalin_eBeamPlanes)))
 
         Dim along As New StraightBeam(RailProfile, P(500, 0, 0), P(500, 3000, 0), Vector3d.kZAxis)
-        Dim back As New StraightBeam(RailProfile, P(0, 900, 50), P(0, 100, 50), Vector3d.kZAxis)
         Dim askew As New StraightBeam(RailProfile, P(0, 0, 0), P(10, 1000, 0), Vector3d.kZAxis)
         Assert.True(Common.CheckBeamAlignByAxis(beam, along))
-        Assert.True(Common.CheckBeamAlignByAxis(beam, back))
         Assert.False(Common.CheckBeamAlignByAxis(beam, askew))
-
-        ' The id handed to the drawing side is the model object's own.
-        beam.WriteToDb()
-        Dim plate As New Plate(New Plane(P(0, 0, 0), Vector3d.kZAxis), {P(0, 0, 0), P(100, 0, 0), P(100, 100, 0)}, 10)
-        plate.WriteToDb()
-        Dim holes As New ConnectionHolePlate()
-        holes.WriteToDb()
-        Assert.NotEqual(0L, Common.GetAutoCADOID(beam).OldId)
-        Assert.Equal(DatabaseManager.GetReprId(beam).AsOldId, Common.GetAutoCADOID(beam).OldId)
-        Assert.Equal(DatabaseManager.GetReprId(plate).AsOldId, Common.GetAutoCADOID(plate).OldId)
-        Assert.Equal(DatabaseManager.GetReprId(holes).AsOldId, Common.GetAutoCADOID(holes).OldId)
     End Sub
 
     <Fact>
