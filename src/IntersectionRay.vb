@@ -93,6 +93,7 @@ Public Class IntersectionRay
         csLine.Set(StartPoint, EndPoint)
 
         Intersectwith = m_IntersectionObject.GetModeler(m_eResolution).IntersectWith(csLine, m_HitPoints)
+        m_LstPoints.Clear()
         ' Distance is taken from the back end of the segment, not from RayPoint. Hits behind
         ' RayPoint therefore sort ahead of those in front of it.
         If Intersectwith Then

@@ -12,7 +12,7 @@ Public Class DrawingHelperTests
     ''' Job 12: a CHS 42.4 rail from (100,50,30) along +X, offset from web 5, gauge 10: seven planes are
     ''' appended after the one already listed. Each is read by projecting the origin onto it: web y=50,
     ''' +gauge y=40 (the perpendicular is -Y), -gauge y=60, hits y=71.2 and y=28.8 moved 5 toward the web,
-    ''' highest flange hit z=51.2, lowest z=8.8.
+    ''' highest flange hit z=51.2, lowest z=8.8. A second ray of one IntersectionRay gives its own hits alone.
     ''' </summary>
     <Fact>
     Public Sub GetPlanesAppendsTheSevenPlanesOfARailInOrder()
@@ -23,6 +23,12 @@ Public Class DrawingHelperTests
         Dim probe As New SG.Point3d(0, 0, 0)
         Assert.Equal({"(0,0,7)", "(0,50,0)", "(0,40,0)", "(0,60,0)", "(0,66.2,0)", "(0,33.8,0)", "(0,0,51.2)", "(0,0,8.8)"},
                      planes.Select(Function(p) probe.OrthoProject(p).ToString()))
+
+        Dim ray As New IntersectionRay(rail, Autodesk.AdvanceSteel.Modeler.BodyContext.eBodyContext.kNormal), hits As Integer
+        ray.IntersectWith(New SG.Point3d(600, 50, 30), SG.Vector3d.kYAxis)
+        Assert.True(ray.IntersectWith(New SG.Point3d(600, 50, 30), SG.Vector3d.kZAxis, hits))
+        Assert.Equal({"(600,50,8.8)", "(600,50,51.2)"}, ray.GetHitPointArray.Select(Function(p) p.ToString()))
+        Assert.Equal(("(600,50,51.2)", 2), (ray.GetHighestZPoint.ToString(), hits))
     End Sub
 
     ''' <summary>Job 12: a beam along Z has a zero web direction, so the ray misses: False, the list keeps its one plane.</summary>
