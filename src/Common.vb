@@ -602,9 +602,8 @@ Public Module Common
             NewCOI.JointTransferId = Role & "#" & RoleIndex.ToString
             NewCOI.Attributes = New eObjectsAttribute() {1, 2}
 
-            ' RoleIndex is not advanced here, so the next fillet finalised with the same role gets
-            ' the same JointTransferId.
             arrCOI.Add(NewCOI)
+            RoleIndex += 1
             FinalizeObjectAsCreatedObjectInformaiton = True
         End If
     End Function

@@ -161,7 +161,7 @@ Public Class CreateWallMount
 					Dim mAXRadialFillet As New Modelling.PlateFeatVertFillet(0, iRow, m_dLength / 2)
 					mAXRadialFillet.FilletType = 0
 					If Not IsNothing(mAXRadialFillet) Then
-						FinalizeObjectAsCreatedObjectInformaiton(mAXRadialFillet, CreatedEntityCollection, "Feature", iRow)
+						FinalizeObjectAsCreatedObjectInformaiton(mAXRadialFillet, CreatedEntityCollection, "Feature", RoleNo)
 						WallPlate.AddFeature(mAXRadialFillet)
 					End If
 				Next
@@ -170,7 +170,7 @@ Public Class CreateWallMount
 					Dim mAXFillet As New Modelling.PlateFeatVertFillet(0, iRow, CornerTreatmentValue)
 					mAXFillet.FilletType = CornerTreatment
 					If Not IsNothing(mAXFillet) Then
-						FinalizeObjectAsCreatedObjectInformaiton(mAXFillet, CreatedEntityCollection, "Feature", iRow)
+						FinalizeObjectAsCreatedObjectInformaiton(mAXFillet, CreatedEntityCollection, "Feature", RoleNo)
 						WallPlate.AddFeature(mAXFillet)
 					End If
 				Next

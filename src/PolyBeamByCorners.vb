@@ -395,7 +395,7 @@ Public Class PolyBeamByCorners
     ''' </summary>
     ''' <returns></returns>
     Function Create(ByRef arrCOI As Generic.List(Of ConstructionTypes.CreatedObjectInformation), ByRef CreatedElements As List(Of FilerObject), Role As String, ByRef RoleNo As Integer,
-                    WeldType As Integer, WeldSize As Double, WeldNo As Integer) As Boolean
+                    WeldType As Integer, WeldSize As Double, ByRef WeldNo As Integer) As Boolean
 
         'the hypotenuse can never be shorter than any side.
         Dim CreatedLine As New List(Of CADAccess.FilerObject)

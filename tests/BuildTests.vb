@@ -22,7 +22,8 @@ Public Class BuildTests
     ''' Job 7, AsPolyBeam 0. Radius 200: legs between the tangent points 200 from the offset corner (2200,-200), the
     ''' bent piece through the arc's middle, a weld at each of its ends. Radius 0: two members meeting at the corner,
     ''' cut there on the mitre plane, welded to the one before. One support 300 from each leg's start (the end offsets
-    ''' leave no room for a second): its rod is welded to the member of its own leg.
+    ''' leave no room for a second): its rod is welded to the member of its own leg. Each transfer id is given once:
+    ''' the supports' welds follow the rail's, each plate's fillets follow its plate.
     ''' </summary>
     <Theory>
     <InlineData(200.0, "grabrail#1: StraightBeam Profile=CHS 42.4x2.0 Points=(0,-200,0) (2000,-200,0)|" &
@@ -37,9 +38,11 @@ Public Class BuildTests
         "Weld#0: WeldPoint Type=3 Thickness=3 Point=(2200,-200,0) Connects=grabrail#1 grabrail#2")>
     Public Sub RailPerSegmentIsBentOrMitredAtTheCorner(radius As Double, expected As String)
         Dim model = Named(Build("0,0,0 2000,0,0 2000,2000,0", "AsPolyBeam", 0, "StandardBendRadius", radius,
-                                "Seg_0_EndOffset", 5000.0, "Seg_1_EndOffset", 5000.0))
+                                "Seg_0_EndOffset", 5000.0, "Seg_1_EndOffset", 5000.0, "CornerPrep", 0))
         Assert.Equal(expected.Split("|"c), model.Where(Function(line) Not Regex.IsMatch(line, "Typical_Lacing|Plate|Anchor")))
-        Assert.Equal({"(300,-200,-21.2) Connects=grabrail#1 Typical_Lacing#0", "(2200,100,-21.2) Connects=grabrail#2 Typical_Lacing#2"},
+        Dim ids = model.Select(Function(line) line.Split(":"c)(0)).ToList()
+        Assert.Equal(ids.Distinct(), ids)
+        Assert.Equal({"(300,-200,-21.2) Connects=grabrail#1 Typical_Lacing#0", "(2200,100,-21.2) Connects=grabrail#2 Typical_Lacing#6"},
                      model.Where(Function(line) Regex.IsMatch(line, "Connects=grabrail#\d+ Typical_Lacing")).Select(Function(line) line.Substring(line.IndexOf("Point=") + 6)))
     End Sub
 
@@ -92,7 +95,8 @@ Public Class BuildTests
     ''' <summary>
     ''' Plates 110 along the rail by 150 about the rod's end (300,-10,-150): a rectangle (type 0), a 110 square rounded
     ''' to a circle by four fillets of 55 whatever the CornerPrep (type 1), a triangle on a 110 base (type 2);
-    ''' CornerPrep 0 to 2 put that fillet type of CornerPrepValue 15 on every corner (3, none, is the supports test's plate).
+    ''' CornerPrep 0 to 2 put that fillet type of CornerPrepValue 15 on every corner (3, none, is the supports test's plate),
+    ''' numbered on from the plate's Plate#1.
     ''' </summary>
     <Theory>
     <InlineData(0, 0, "(355,-10,-75) (245,-10,-75) (245,-10,-225) (355,-10,-225)", 4, 15, 0)>
@@ -101,7 +105,7 @@ Public Class BuildTests
     Public Sub PlateTakesItsShapeAndCornerFillets(plateType As Integer, cornerPrep As Integer, corners As String, fillets As Integer, radius As Integer, filletType As Integer)
         Dim model = Named(Build("0,0,0 500,0,0", "WallPlateType", plateType, "CornerPrep", cornerPrep, "CornerPrepValue", 15.0))
         Assert.EndsWith("Normal=(0,1,0) Points=" & corners, Made(model, "Plate").Single())
-        Assert.Equal(Enumerable.Range(0, fillets).Select(Function(v) $"Feature#{v}: PlateFeatVertFillet Vertex={v} Radius={radius} FilletType={filletType}"),
+        Assert.Equal(Enumerable.Range(0, fillets).Select(Function(v) $"Feature#{v + 2}: PlateFeatVertFillet Vertex={v} Radius={radius} FilletType={filletType}"),
                      Made(model, "Feature"))
     End Sub
 
