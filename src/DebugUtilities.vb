@@ -331,9 +331,10 @@ Module DebugUtilities
                 IsBlockNameExist = acBlkTbl.Has(BlockName)
                 If IsBlockNameExist Then
                     BlockID = acBlkTbl.Item(BlockName)
-                    ' The ObjectId's Database is the drawing that owns the block table, so Units
-                    ' receives the current drawing's Insunits.
-                    Units = acBlkTbl(BlockName).Database.Insunits
+                    ' Units receives the block's own units, read from its record.
+                    Dim acBlkTblRec As BlockTableRecord = BlockID.Open(OpenMode.ForRead)
+                    Units = acBlkTblRec.Units
+                    acBlkTblRec.Close()
                 End If
             End If
 

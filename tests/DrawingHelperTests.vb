@@ -54,8 +54,8 @@ Public Class DrawingHelperTests
 
     ''' <summary>
     ''' Job 13: before the symbol file (metres) is inserted into a centimetre drawing, IsBlockNameExist finds no
-    ''' block named after the file and leaves the units; after it, the block and the drawing's units (as its
-    ''' comment says). A bad name is caught and reported.
+    ''' block named after the file and leaves the units; after it, the block and the block's own units (metres).
+    ''' A bad name is caught and reported.
     ''' </summary>
     <Fact>
     Public Sub InsertDwgAsBlock2DefinesABlockNamedAfterTheSymbolFile()
@@ -71,7 +71,7 @@ Public Class DrawingHelperTests
             Dim block As ObjectId = InsertDwgAsBlock2(symbol, 0)
             Assert.True(IsBlockNameExist("HR_Test", found, units))
             Assert.True(found = block)
-            Assert.Equal(5, units)
+            Assert.Equal(6, units)
             Dim said = OnConsole("", Sub() Assert.False(IsBlockNameExist(Nothing, found, units)))
             Assert.Equal(vbLf & "Invalid block name.", said)
         Finally
