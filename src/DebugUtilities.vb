@@ -217,8 +217,9 @@ Module DebugUtilities
         End Select
 
         Using acTrans As Transaction = Application.DocumentManager.MdiActiveDocument.Database.TransactionManager.StartTransaction
-            ' The entity is opened for write so it can be erased later without an upgrade.
-            Dim acEnt As DBObject = acTrans.GetObject(pEntityRes.ObjectId, OpenMode.ForWrite)
+            ' The entity is opened for write, also on a locked layer, so it can be erased later
+            ' without an upgrade.
+            Dim acEnt As DBObject = acTrans.GetObject(pEntityRes.ObjectId, OpenMode.ForWrite, False, True)
             Dim dScaleFactor As Double = UnitsConverter.GetConversionFactor(Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Database.Insunits, UnitsValue.Millimeters)
             Dim acPolyLn As Polyline3d = TryCast(acEnt, Polyline3d)
             If acPolyLn IsNot Nothing Then

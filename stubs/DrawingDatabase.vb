@@ -416,6 +416,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return opened
         End Function
 
+        ''' <summary>The drawing has no layers, so nothing is locked; the one caller passes openErased False.</summary>
+        Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean, forceOpenOnLockedLayer As Boolean) As DBObject
+            Return GetObject(id, mode)
+        End Function
+
         Public Sub AddNewlyCreatedDBObject(item As DBObject, add As Boolean)
             If Not add Then item.IsErased = True
         End Sub
