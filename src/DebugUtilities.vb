@@ -452,7 +452,7 @@ Module DebugUtilities
                     "Created block named ""{0}"" containing {1} entities.", _
                     BlockName, ListCount)
             Catch ex As System.Exception
-
+                ed.WriteMessage(vbLf & ex.Message)
             Finally
                 ' Both records were opened with Open, so each one is closed and disposed here even
                 ' if an error occurs.

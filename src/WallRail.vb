@@ -989,7 +989,7 @@ Public Class WallRail
             End If
 
         Catch ex As Exception
-
+            DebugUtilities.PrintMessage(ex.Message, True)
         End Try
 
         ' Runs after the Try block, so objects collected before an exception are still handed
