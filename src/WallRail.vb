@@ -118,12 +118,12 @@ Public Class WallRail
 
     Public Sub Query(UI As IUI) Implements IRule.Query
         Dim ptList As List(Of Point3d) = DebugUtilities.GetSelectionPrompt(Autodesk.AdvanceSteel.DotNetRoots.DatabaseAccess.AstCrtlDb.Instance)
-        Dim peinputs As List(Of FilerObject)
-        Dim joingiven As IJoint
+        Dim inputs As List(Of FilerObject)
+        Dim given As IJoint
         ' At least two points are needed for one segment. Fewer points, or a layout that fails
         ' the constructability test, raises the same InvalidOperationException.
         If ptList.Count >= 2 Then
-            peinputs = New List(Of FilerObject)
+            inputs = New List(Of FilerObject)
             ' Segment data is built here only for the constructability test. CreateObjects
             ' derives its geometry again from the stored points.
             Dim mSegmentData As List(Of SegementData) = Common.GetSegmentData(ptList)
@@ -133,7 +133,7 @@ Public Class WallRail
                 For Each ptm As Point3d In ptList
                     Dim userpoint As New UserDefinedPoint(ptm)
                     userpoint.WriteToDb()
-                    peinputs.Add(userpoint)
+                    inputs.Add(userpoint)
                     ' The count must end equal to the number of stored inputs. Save, Load and
                     ' the per-segment pages all loop on it.
                     m_iUserPointCount += 1
@@ -142,10 +142,10 @@ Public Class WallRail
                 ' are sized from m_iUserPointCount.
                 loadDefaultValues()
 
-                joingiven = DatabaseManager.Open(JointId)
-                If Not IsNothing(joingiven) Then
+                given = DatabaseManager.Open(JointId)
+                If Not IsNothing(given) Then
                     ' Every input point is registered with the same value 1.
-                    joingiven.SetInputObjects(peinputs.AsEnumerable, Enumerable.Repeat(1, peinputs.Count).ToArray)
+                    given.SetInputObjects(inputs.AsEnumerable, Enumerable.Repeat(1, inputs.Count).ToArray)
                 End If
             Else
                 Throw New InvalidOperationException(Autodesk.AdvanceSteel.DotNetRoots.DatabaseAccess.AstCrtlDb.Instance.readGUI_PRP(190023))
@@ -242,16 +242,16 @@ Public Class WallRail
         m_dHolePattern_DX = Convert.ToDouble(Filer.ReadItem("HolePatternDX"))
         ' In version 1 the HolePatternDY item held the rotation when the pattern was circular
         ' (1). It is read into a temporary value and placed once the version is known.
-        Dim dummy As Double = Convert.ToDouble(Filer.ReadItem("HolePatternDY"))
+        Dim dDYOrRotation As Double = Convert.ToDouble(Filer.ReadItem("HolePatternDY"))
         m_iHolePattern_NX = Convert.ToInt32(Filer.ReadItem("HolePatternNX"))
         m_iHolePattern_NY = Convert.ToInt32(Filer.ReadItem("HolePatternNY"))
 
         '// backward compatibilty
         If VersionNo = 1 AndAlso m_iHolePattern = 1 Then
             m_dHolePattern_DY = 0.0
-            m_dHolePattern_Rotation = dummy
+            m_dHolePattern_Rotation = dDYOrRotation
         Else
-            m_dHolePattern_DY = dummy
+            m_dHolePattern_DY = dDYOrRotation
             m_dHolePattern_Rotation = Convert.ToDouble(Filer.ReadItem("HolePattern_Rotation"))
         End If
 
@@ -360,7 +360,7 @@ Public Class WallRail
 
         Dim inputs As IEnumerable(Of FilerObject) = given.InputObjects
 
-        Dim AdumentCreatedObjects As New List(Of CreatedObjectInformation)
+        Dim CreatedObjects As New List(Of CreatedObjectInformation)
         Try
             ' Without two inputs and both profile names set, nothing is built and an empty
             ' list is handed to the joint.
@@ -372,13 +372,13 @@ Public Class WallRail
                 ' Inputs are the points stored by Query, in picking order, and that order
                 ' defines the rail path.
                 For Index As Integer = 0 To inputs.Count - 1
-                    Dim punktpunkt As UserDefinedPoint = TryCast(inputs.ElementAt(Index), UserDefinedPoint)
-                    polyBeamByCorners.AddNextPoint = punktpunkt.Point
+                    Dim InputPoint As UserDefinedPoint = TryCast(inputs.ElementAt(Index), UserDefinedPoint)
+                    polyBeamByCorners.AddNextPoint = InputPoint.Point
                 Next
 
-                Dim ResCrapCounter As Integer = 0
-                Dim ResBottomMountPlateCounter As Integer = 0
-                Dim ResBracketCounter As Integer = 0
+                Dim ResSupportCounter As Integer = 0
+                Dim ResConnectorCounter As Integer = 0
+                Dim ResWeldCounter As Integer = 0
                 Dim ResAnchorCounter As Integer = 0
 
                 If (polyBeamByCorners.PointCount >= 2) Then
@@ -422,9 +422,9 @@ Public Class WallRail
                         Case 0 '×-----------------------------------------------------
 
                             Dim ResGrabRail As New List(Of FilerObject)
-                            If polyBeamByCorners.Create(AdumentCreatedObjects,
+                            If polyBeamByCorners.Create(CreatedObjects,
                                 ResGrabRail, "grabrail",
-                                1, m_iRodWeld, m_dRodWeldSize, ResBracketCounter) Then
+                                1, m_iRodWeld, m_dRodWeldSize, ResWeldCounter) Then
                                 ' One pass per segment of the offset rail. The index must
                                 ' match the per-segment lists, polyBeamByCorners(index) and
                                 ' ResGrabRail(index).
@@ -456,38 +456,38 @@ Public Class WallRail
                                                 ' Plate types deduct the user plate thickness from
                                                 ' the rod length. Types 3 to 499 deduct the table
                                                 ' BlockThickness (VerticalOffSet) instead.
-                                                Dim Seg0Points As List(Of Point3d) = GetRodPoints(sPointA, ptVector, polyBeamByCorners(index),
+                                                Dim RodPoints As List(Of Point3d) = GetRodPoints(sPointA, ptVector, polyBeamByCorners(index),
                                                                                          index2 * OutSpcSpacing + m_lstdStartOffset(index),
                                                                                          m_dWallPlateThickness, RodXDirInbound, RodYDirInbound, distance)
 
-                                                Dim Seg0BeamByCorners As New PolyBeamByCorners(m_sRodProfile)
-                                                Dim ResRodUsedAsSpecialPart_Seg0 As PolyBeam = Nothing
+                                                Dim RodBeamByCorners As New PolyBeamByCorners(m_sRodProfile)
+                                                Dim ResRod As PolyBeam = Nothing
 
-                                                Seg0BeamByCorners.AddPoints = Seg0Points
-                                                Seg0BeamByCorners.BendRadius = m_dRodBendRadius
-                                                Seg0BeamByCorners.InitialiseGeometry()
+                                                RodBeamByCorners.AddPoints = RodPoints
+                                                RodBeamByCorners.BendRadius = m_dRodBendRadius
+                                                RodBeamByCorners.InitialiseGeometry()
 
-                                                If (Seg0BeamByCorners.Create(AdumentCreatedObjects, ResRodUsedAsSpecialPart_Seg0, "Typical_Lacing", ResCrapCounter)) Then
+                                                If (RodBeamByCorners.Create(CreatedObjects, ResRod, "Typical_Lacing", ResSupportCounter)) Then
 
                                                     ' calculate plate orientation at rod
-                                                    Dim WallMountObject As New CreateWallMount(Seg0Points.Last, ptVector, RodXDirInbound.Negate, RodYDirInbound)
+                                                    Dim WallMountObject As New CreateWallMount(RodPoints.Last, ptVector, RodXDirInbound.Negate, RodYDirInbound)
                                                     WallMountObject.WallMountType = m_iWallPlateType
 
                                                     ' The plate plane passes through the rod end, moved
                                                     ' along RodYDirInbound by OffsetFromWall -
                                                     ' WallPlate_Offset_Z. Its normal is the reversed rod
                                                     ' X direction.
-                                                    WallMountObject.PlatePlate = New Plane(Common.GetPointInDirection(Seg0Points.Last, RodYDirInbound, m_dOffsetFromWall - m_dWallPlate_Offset_Z), RodXDirInbound.Negate)    'where the Wall Plate is located, Param = Center Location and Normal of Plate 
+                                                    WallMountObject.PlatePlate = New Plane(Common.GetPointInDirection(RodPoints.Last, RodYDirInbound, m_dOffsetFromWall - m_dWallPlate_Offset_Z), RodXDirInbound.Negate)    'where the Wall Plate is located, Param = Center Location and Normal of Plate 
                                                     WallMountObject.PlateDetails(m_dWallPlateThickness, m_dWallPlate_Length_X, m_dWallPlate_Width_Y, m_dWallPlate_Offset_X, m_dWallPlate_Offset_Y, m_dWallPlate_Offset_Z)
 
-                                                    Dim ResProudBracket_Seg0 As Plate = Nothing
+                                                    Dim ResWallMount As Plate = Nothing
                                                     ' Welds and anchors are made only when the plate was
                                                     ' created. The rail-to-rod weld goes at the first
                                                     ' rod point and the plate-to-rod weld at the last.
-                                                    If (WallMountObject.Create(AdumentCreatedObjects, "Plate", ResCrapCounter, ResProudBracket_Seg0, m_iCornerPrep, m_dCornerPrepValue)) Then
+                                                    If (WallMountObject.Create(CreatedObjects, "Plate", ResSupportCounter, ResWallMount, m_iCornerPrep, m_dCornerPrepValue)) Then
 
-                                                        Common.CreateWeldAt(AdumentCreatedObjects, m_iRodWeld, m_dRodWeldSize, ResGrabRail(index), ResRodUsedAsSpecialPart_Seg0, Seg0Points.First, Vector3d.kXAxis, Vector3d.kYAxis, ResBracketCounter)
-                                                        Common.CreateWeldAt(AdumentCreatedObjects, m_iRodWeld, m_dRodWeldSize, ResProudBracket_Seg0, ResRodUsedAsSpecialPart_Seg0, Seg0Points.Last, Vector3d.kXAxis, Vector3d.kYAxis, ResBracketCounter)
+                                                        Common.CreateWeldAt(CreatedObjects, m_iRodWeld, m_dRodWeldSize, ResGrabRail(index), ResRod, RodPoints.First, Vector3d.kXAxis, Vector3d.kYAxis, ResWeldCounter)
+                                                        Common.CreateWeldAt(CreatedObjects, m_iRodWeld, m_dRodWeldSize, ResWallMount, ResRod, RodPoints.Last, Vector3d.kXAxis, Vector3d.kYAxis, ResWeldCounter)
 
                                                         ' wall plate
                                                         Dim PlateXDirection As Vector3d = Common.GetVectorInverse(WallMountObject.CreatedXVector, False)
@@ -499,7 +499,7 @@ Public Class WallRail
                                                                 ' Passing Nothing for the Boolean gives False, so
                                                                 ' the full NX by NY pattern from CreateRectAnchorsAt
                                                                 ' is used.
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, WallMountObject.CreatedOrigin, Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, Nothing)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, WallMountObject.CreatedOrigin, Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, Nothing)
                                                             Case 1
                                                                 Dim CircOrigin As Point3d = WallMountObject.CreatedOrigin
                                                                 ' Even angular step in radians. NX 4 gives 90 degree
@@ -515,21 +515,21 @@ Public Class WallRail
 
                                                                     ' Each circle anchor is a single bolt, so NX and NY
                                                                     ' do not multiply here.
-                                                                    CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, CircPoint, Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
+                                                                    CreateRectAnchorsAt(CreatedObjects, ResWallMount, CircPoint, Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
                                                                 Next
 
                                                             Case 2
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, -m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateZDirection, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, -m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateZDirection, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
 
                                                             Case 3 '× z  
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, -m_dHolePattern_DX / 2.0), PlateZDirection, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, -m_dHolePattern_DX / 2.0), PlateZDirection, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
 
                                                             Case 4 '× /
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, m_dHolePattern_DX / 2.0), PlateZDirection, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, -m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, m_dHolePattern_DX / 2.0), PlateZDirection, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, -m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
                                                         End Select
                                                     End If
 
@@ -538,36 +538,34 @@ Public Class WallRail
                                             Case 3 To 499
 
                                                 If polyBeamByCorners(index).Alignment = Common.WallRail_SegementData.HR_Seg_Align_Vertical Then Continue For
-                                                Dim Seg0Points As List(Of Point3d) = GetRodPoints(sPointA, ptVector, polyBeamByCorners(index),
+                                                Dim RodPoints As List(Of Point3d) = GetRodPoints(sPointA, ptVector, polyBeamByCorners(index),
                                                                                          index2 * OutSpcSpacing + m_lstdStartOffset(index),
                                                                                          VerticalOffSet, RodXDirInbound, RodYDirInbound, distance)
 
-                                                Dim Seg0BeamByCorners As New PolyBeamByCorners(m_sRodProfile)
-                                                Dim ResRodUsedAsSpecialPart_Seg0 As PolyBeam = Nothing
+                                                Dim RodBeamByCorners As New PolyBeamByCorners(m_sRodProfile)
+                                                Dim ResRod As PolyBeam = Nothing
 
-                                                Seg0BeamByCorners.AddPoints = Seg0Points
-                                                Seg0BeamByCorners.BendRadius = m_dRodBendRadius
-                                                Seg0BeamByCorners.InitialiseGeometry()
+                                                RodBeamByCorners.AddPoints = RodPoints
+                                                RodBeamByCorners.BendRadius = m_dRodBendRadius
+                                                RodBeamByCorners.InitialiseGeometry()
 
-                                                If (Seg0BeamByCorners.Create(AdumentCreatedObjects, ResRodUsedAsSpecialPart_Seg0, "Typical_Lacing", ResCrapCounter)) Then
+                                                If (RodBeamByCorners.Create(CreatedObjects, ResRod, "Typical_Lacing", ResSupportCounter)) Then
 
                                                     '*******************************************
                                                     ' calculate WallMount orientation at rod
-                                                    Dim WallMountObject As New CreateWallMount(Seg0Points.Last, ptVector, Common.GetVectorInverse(RodXDirInbound, False), RodYDirInbound)
+                                                    Dim WallMountObject As New CreateWallMount(RodPoints.Last, ptVector, Common.GetVectorInverse(RodXDirInbound, False), RodYDirInbound)
                                                     ' Any type from 3 to 499 is built as a special part
                                                     ' plus rod. The part name is the table's BlockName.
                                                     WallMountObject.WallMountType = Common.eWallMountType.eWallMount_SpecialPartPlusRod
                                                     WallMountObject.SpecialPartName = sConnector
 
-                                                    Dim ResProudBracket_Seg0 As SpecialPart = Nothing
-                                                    If (WallMountObject.Create(AdumentCreatedObjects, "Support", ResCrapCounter, ResProudBracket_Seg0)) Then
+                                                    Dim ResWallMount As SpecialPart = Nothing
+                                                    If (WallMountObject.Create(CreatedObjects, "Support", ResSupportCounter, ResWallMount)) Then
 
-                                                        Common.CreateWeldAt(AdumentCreatedObjects, m_iRodWeld, m_dRodWeldSize, ResGrabRail(index), ResRodUsedAsSpecialPart_Seg0, Seg0Points.First, Vector3d.kXAxis, Vector3d.kYAxis, ResBracketCounter)
-                                                        Common.CreateWeldAt(AdumentCreatedObjects, m_iRodWeld, m_dRodWeldSize, ResProudBracket_Seg0, ResRodUsedAsSpecialPart_Seg0, Seg0Points.Last, Vector3d.kXAxis, Vector3d.kYAxis, ResBracketCounter)
+                                                        Common.CreateWeldAt(CreatedObjects, m_iRodWeld, m_dRodWeldSize, ResGrabRail(index), ResRod, RodPoints.First, Vector3d.kXAxis, Vector3d.kYAxis, ResWeldCounter)
+                                                        Common.CreateWeldAt(CreatedObjects, m_iRodWeld, m_dRodWeldSize, ResWallMount, ResRod, RodPoints.Last, Vector3d.kXAxis, Vector3d.kYAxis, ResWeldCounter)
 
-                                                        ' single crap
-
-                                                        Dim AnchorPointOnCrap As Vector3d = WallMountObject.CreatedXVector
+                                                        Dim AnchorXDirection As Vector3d = WallMountObject.CreatedXVector
                                                         Dim AnchorLine As Vector3d = WallMountObject.CreatedYVector
 
                                                         Dim BracketBasePlate As Vector3d = WallMountObject.CreatedZVector
@@ -575,9 +573,9 @@ Public Class WallRail
                                                         ' wallcon
                                                         Select Case (m_iHolePattern)
                                                             Case 0
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, WallMountObject.CreatedOrigin, Common.GetVectorInverse(AnchorPointOnCrap, False), BracketBasePlate, ResAnchorCounter, Nothing)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, WallMountObject.CreatedOrigin, Common.GetVectorInverse(AnchorXDirection, False), BracketBasePlate, ResAnchorCounter, Nothing)
                                                             Case 1
-                                                                Dim RadiusVector As Vector3d = AnchorPointOnCrap
+                                                                Dim RadiusVector As Vector3d = AnchorXDirection
                                                                 Dim RDVec As Vector3d = BracketBasePlate
                                                                 Dim RDVec2 As Vector3d = AnchorLine
                                                                 Dim CircOrigin As Point3d = WallMountObject.CreatedOrigin
@@ -587,21 +585,21 @@ Public Class WallRail
                                                                     RadVector = RadVector.RotateBy(iRad * AngleOffset + Common.DegreesToRadians(m_dHolePattern_Rotation), RDVec2)
                                                                     Dim CircPoint As Point3d = Common.GetPointInDirection(CircOrigin, RadVector, m_dHolePattern_DX / 2.0)
 
-                                                                    CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, CircPoint, Common.GetVectorInverse(RadiusVector, False), RDVec, ResAnchorCounter, True)
+                                                                    CreateRectAnchorsAt(CreatedObjects, ResWallMount, CircPoint, Common.GetVectorInverse(RadiusVector, False), RDVec, ResAnchorCounter, True)
                                                                 Next
 
                                                             Case 2
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorPointOnCrap, -m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorPointOnCrap, False), BracketBasePlate, ResAnchorCounter, True)
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorPointOnCrap, m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorPointOnCrap, False), BracketBasePlate, ResAnchorCounter, True)
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(WallMountObject.CreatedOrigin, BracketBasePlate, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorPointOnCrap, False), BracketBasePlate, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorXDirection, -m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorXDirection, False), BracketBasePlate, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorXDirection, m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorXDirection, False), BracketBasePlate, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(WallMountObject.CreatedOrigin, BracketBasePlate, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorXDirection, False), BracketBasePlate, ResAnchorCounter, True)
 
                                                             Case 3 'z
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorPointOnCrap, -m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorPointOnCrap, False), BracketBasePlate, ResAnchorCounter, True)
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorPointOnCrap, m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorPointOnCrap, False), BracketBasePlate, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorXDirection, -m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorXDirection, False), BracketBasePlate, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorXDirection, m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorXDirection, False), BracketBasePlate, ResAnchorCounter, True)
 
                                                             Case 4 '/
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorPointOnCrap, m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorPointOnCrap, False), BracketBasePlate, ResAnchorCounter, True)
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorPointOnCrap, -m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorPointOnCrap, False), BracketBasePlate, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorXDirection, m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorXDirection, False), BracketBasePlate, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorXDirection, -m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorXDirection, False), BracketBasePlate, ResAnchorCounter, True)
                                                         End Select
 
                                                         'wallcon
@@ -641,28 +639,28 @@ Public Class WallRail
 
                                                 WallMountObject.WallMountType = Common.eWallMountType.eWallMount_SpecialPart
                                                 WallMountObject.SpecialPartName = sConnector
-                                                Dim ResBracket_ConCon As SpecialPart = Nothing
-                                                If (WallMountObject.Create(AdumentCreatedObjects, "WallConnector", ResBottomMountPlateCounter, ResBracket_ConCon)) Then
+                                                Dim ResConnector As SpecialPart = Nothing
+                                                If (WallMountObject.Create(CreatedObjects, "WallConnector", ResConnectorCounter, ResConnector)) Then
 
                                                     ' weld cons and railtogether
-                                                    Common.CreateWeldAt(AdumentCreatedObjects, m_iRodWeld, m_dRodWeldSize, ResGrabRail(index), ResBracket_ConCon, ConPoints.First, Vector3d.kXAxis, Vector3d.kYAxis, ResBracketCounter)
+                                                    Common.CreateWeldAt(CreatedObjects, m_iRodWeld, m_dRodWeldSize, ResGrabRail(index), ResConnector, ConPoints.First, Vector3d.kXAxis, Vector3d.kYAxis, ResWeldCounter)
 
-                                                    Dim AnchorPointOnCrap As Vector3d = Nothing
+                                                    Dim AnchorXDirection As Vector3d = Nothing
                                                     ' A non-zero offset uses CreatedXVector. At zero
                                                     ' offset the sign of RodConnectionHeight decides.
                                                     ' When both are zero no case matches and the vector
                                                     ' stays Nothing.
                                                     Select Case (m_dOffsetFromWall)
                                                         Case Is > 0.0
-                                                            AnchorPointOnCrap = WallMountObject.CreatedXVector
+                                                            AnchorXDirection = WallMountObject.CreatedXVector
                                                         Case Is < 0.0
-                                                            AnchorPointOnCrap = WallMountObject.CreatedXVector
+                                                            AnchorXDirection = WallMountObject.CreatedXVector
                                                         Case 0.0
                                                             Select Case (m_dRodConnectionHeight)
                                                                 Case Is > 0.0
-                                                                    AnchorPointOnCrap = WallMountObject.CreatedXVector
+                                                                    AnchorXDirection = WallMountObject.CreatedXVector
                                                                 Case Is < 0.0
-                                                                    AnchorPointOnCrap = Common.GetVectorInverse(WallMountObject.CreatedXVector, False)
+                                                                    AnchorXDirection = Common.GetVectorInverse(WallMountObject.CreatedXVector, False)
                                                             End Select
 
                                                     End Select
@@ -678,16 +676,16 @@ Public Class WallRail
                                                     ' negative offset, so the point always moves
                                                     ' |OffsetFromWall| along CreatedYVector. For example
                                                     ' -85 moves it +85.
-                                                    Dim BracketBasePoint As Point3d = Common.GetPointInDirection(Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorPointOnCrap, BracketXOffset), WallMountObject.CreatedZVector, -BracketYOffset),
+                                                    Dim BracketBasePoint As Point3d = Common.GetPointInDirection(Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorXDirection, BracketXOffset), WallMountObject.CreatedZVector, -BracketYOffset),
                                                                                                           If(m_dOffsetFromWall < 0.0, Common.GetVectorInverse(WallMountObject.CreatedYVector, False),
                                                                                                              WallMountObject.CreatedYVector), m_dOffsetFromWall)
 
                                                     ' wallcon
                                                     Select Case (m_iHolePattern)
                                                         Case 0
-                                                            CreateRectAnchorsAt(AdumentCreatedObjects, ResBracket_ConCon, BracketBasePoint, AnchorPointOnCrap, BracketBasePlate, ResAnchorCounter, Nothing)
+                                                            CreateRectAnchorsAt(CreatedObjects, ResConnector, BracketBasePoint, AnchorXDirection, BracketBasePlate, ResAnchorCounter, Nothing)
                                                         Case 1
-                                                            Dim RadiusVector As Vector3d = AnchorPointOnCrap
+                                                            Dim RadiusVector As Vector3d = AnchorXDirection
                                                             ' Unlike the 3 to 499 branch, the bolt Y direction
                                                             ' for the circle is the reversed base-plate
                                                             ' direction.
@@ -700,23 +698,23 @@ Public Class WallRail
                                                                 RadVector = RadVector.RotateBy(iRad * AngleOffset + Common.DegreesToRadians(m_dHolePattern_Rotation), RDVec2)
                                                                 Dim CircPoint As Point3d = Common.GetPointInDirection(CircOrigin, RadVector, m_dHolePattern_DX / 2.0)
 
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResBracket_ConCon, CircPoint, Common.GetVectorInverse(RadiusVector, False), RDVec, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResConnector, CircPoint, Common.GetVectorInverse(RadiusVector, False), RDVec, ResAnchorCounter, True)
                                                             Next
                                                         Case 2
                                                             ' In this branch pattern 2 puts the pair at +DY/2
                                                             ' and the single anchor at -DY/2, and passes the
                                                             ' anchor direction without reversing it.
-                                                            CreateRectAnchorsAt(AdumentCreatedObjects, ResBracket_ConCon, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorPointOnCrap, m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), AnchorPointOnCrap, BracketBasePlate, ResAnchorCounter, True)
-                                                            CreateRectAnchorsAt(AdumentCreatedObjects, ResBracket_ConCon, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorPointOnCrap, -m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), AnchorPointOnCrap, BracketBasePlate, ResAnchorCounter, True)
-                                                            CreateRectAnchorsAt(AdumentCreatedObjects, ResBracket_ConCon, Common.GetPointInDirection(BracketBasePoint, BracketBasePlate, -m_dHolePattern_DY / 2.0), AnchorPointOnCrap, BracketBasePlate, ResAnchorCounter, True)
+                                                            CreateRectAnchorsAt(CreatedObjects, ResConnector, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorXDirection, m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), AnchorXDirection, BracketBasePlate, ResAnchorCounter, True)
+                                                            CreateRectAnchorsAt(CreatedObjects, ResConnector, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorXDirection, -m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), AnchorXDirection, BracketBasePlate, ResAnchorCounter, True)
+                                                            CreateRectAnchorsAt(CreatedObjects, ResConnector, Common.GetPointInDirection(BracketBasePoint, BracketBasePlate, -m_dHolePattern_DY / 2.0), AnchorXDirection, BracketBasePlate, ResAnchorCounter, True)
 
                                                         Case 3 'z
-                                                            CreateRectAnchorsAt(AdumentCreatedObjects, ResBracket_ConCon, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorPointOnCrap, m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), AnchorPointOnCrap, BracketBasePlate, ResAnchorCounter, True)
-                                                            CreateRectAnchorsAt(AdumentCreatedObjects, ResBracket_ConCon, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorPointOnCrap, -m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), AnchorPointOnCrap, BracketBasePlate, ResAnchorCounter, True)
+                                                            CreateRectAnchorsAt(CreatedObjects, ResConnector, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorXDirection, m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), AnchorXDirection, BracketBasePlate, ResAnchorCounter, True)
+                                                            CreateRectAnchorsAt(CreatedObjects, ResConnector, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorXDirection, -m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), AnchorXDirection, BracketBasePlate, ResAnchorCounter, True)
 
                                                         Case 4 '/
-                                                            CreateRectAnchorsAt(AdumentCreatedObjects, ResBracket_ConCon, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorPointOnCrap, -m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), AnchorPointOnCrap, BracketBasePlate, ResAnchorCounter, True)
-                                                            CreateRectAnchorsAt(AdumentCreatedObjects, ResBracket_ConCon, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorPointOnCrap, m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), AnchorPointOnCrap, BracketBasePlate, ResAnchorCounter, True)
+                                                            CreateRectAnchorsAt(CreatedObjects, ResConnector, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorXDirection, -m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), AnchorXDirection, BracketBasePlate, ResAnchorCounter, True)
+                                                            CreateRectAnchorsAt(CreatedObjects, ResConnector, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorXDirection, m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), AnchorXDirection, BracketBasePlate, ResAnchorCounter, True)
                                                     End Select
 
                                                     'wallcon
@@ -735,7 +733,7 @@ Public Class WallRail
                             Dim RailPBeam As PolyBeam = Nothing
                             ' The single-beam overload takes no weld settings. Rods are welded
                             ' to RailPBeam afterwards.
-                            If polyBeamByCorners.Create(AdumentCreatedObjects, RailPBeam, "grabrail", 1) Then
+                            If polyBeamByCorners.Create(CreatedObjects, RailPBeam, "grabrail", 1) Then
 
                                 For index As Integer = 0 To polyBeamByCorners.PointsOffset.Count - 2
                                     Dim sPointA As Point3d = polyBeamByCorners.PointsOffset(index)
@@ -749,7 +747,7 @@ Public Class WallRail
 
                                     ' Declared outside the loop and reassigned for every
                                     ' support position.
-                                    Dim Seg0Points As List(Of Point3d) = Nothing
+                                    Dim RodPoints As List(Of Point3d) = Nothing
                                     For index2 As Integer = 0 To OutSpcCount - 1
                                         Dim RodXDirInbound As Vector3d = Nothing
                                         Dim RodYDirInbound As Vector3d = Nothing
@@ -759,31 +757,31 @@ Public Class WallRail
 
                                                 If polyBeamByCorners(index).Alignment = Common.WallRail_SegementData.HR_Seg_Align_Vertical Then Continue For
 
-                                                Seg0Points = GetRodPoints(sPointA, ptVector, polyBeamByCorners(index),
+                                                RodPoints = GetRodPoints(sPointA, ptVector, polyBeamByCorners(index),
                                                                           index2 * OutSpcSpacing + m_lstdStartOffset(index),
                                                                           m_dWallPlateThickness, RodXDirInbound, RodYDirInbound, distance)
 
-                                                Dim Seg0BeamByCorners As New PolyBeamByCorners(m_sRodProfile)
-                                                Dim ResRodUsedAsSpecialPart_Seg0 As PolyBeam = Nothing
+                                                Dim RodBeamByCorners As New PolyBeamByCorners(m_sRodProfile)
+                                                Dim ResRod As PolyBeam = Nothing
 
-                                                Seg0BeamByCorners.AddPoints = Seg0Points
-                                                Seg0BeamByCorners.BendRadius = m_dRodBendRadius
-                                                Seg0BeamByCorners.InitialiseGeometry()
+                                                RodBeamByCorners.AddPoints = RodPoints
+                                                RodBeamByCorners.BendRadius = m_dRodBendRadius
+                                                RodBeamByCorners.InitialiseGeometry()
 
-                                                If (Seg0BeamByCorners.Create(AdumentCreatedObjects, ResRodUsedAsSpecialPart_Seg0, "Typical_Lacing", ResCrapCounter)) Then
+                                                If (RodBeamByCorners.Create(CreatedObjects, ResRod, "Typical_Lacing", ResSupportCounter)) Then
 
                                                     ' calculate plate orientation at rod
-                                                    Dim WallMountObject As New CreateWallMount(Seg0Points.Last, ptVector, RodXDirInbound.Negate, RodYDirInbound)
+                                                    Dim WallMountObject As New CreateWallMount(RodPoints.Last, ptVector, RodXDirInbound.Negate, RodYDirInbound)
                                                     WallMountObject.WallMountType = m_iWallPlateType
 
-                                                    WallMountObject.PlatePlate = New Plane(Common.GetPointInDirection(Seg0Points.Last, RodYDirInbound, m_dOffsetFromWall - m_dWallPlate_Offset_Z), RodXDirInbound.Negate)    'where the Wall Plate is located, Param = Center Location and Normal of Plate 
+                                                    WallMountObject.PlatePlate = New Plane(Common.GetPointInDirection(RodPoints.Last, RodYDirInbound, m_dOffsetFromWall - m_dWallPlate_Offset_Z), RodXDirInbound.Negate)    'where the Wall Plate is located, Param = Center Location and Normal of Plate 
                                                     WallMountObject.PlateDetails(m_dWallPlateThickness, m_dWallPlate_Length_X, m_dWallPlate_Width_Y, m_dWallPlate_Offset_X, m_dWallPlate_Offset_Y, m_dWallPlate_Offset_Z)
 
-                                                    Dim ResProudBracket_Seg0 As Plate = Nothing
-                                                    If (WallMountObject.Create(AdumentCreatedObjects, "Plate", ResCrapCounter, ResProudBracket_Seg0, m_iCornerPrep, m_dCornerPrepValue)) Then
+                                                    Dim ResWallMount As Plate = Nothing
+                                                    If (WallMountObject.Create(CreatedObjects, "Plate", ResSupportCounter, ResWallMount, m_iCornerPrep, m_dCornerPrepValue)) Then
 
-                                                        Common.CreateWeldAt(AdumentCreatedObjects, m_iRodWeld, m_dRodWeldSize, RailPBeam, ResRodUsedAsSpecialPart_Seg0, Seg0Points.First, Vector3d.kXAxis, Vector3d.kYAxis, ResBracketCounter)
-                                                        Common.CreateWeldAt(AdumentCreatedObjects, m_iRodWeld, m_dRodWeldSize, ResProudBracket_Seg0, ResRodUsedAsSpecialPart_Seg0, Seg0Points.Last, Vector3d.kXAxis, Vector3d.kYAxis, ResBracketCounter)
+                                                        Common.CreateWeldAt(CreatedObjects, m_iRodWeld, m_dRodWeldSize, RailPBeam, ResRod, RodPoints.First, Vector3d.kXAxis, Vector3d.kYAxis, ResWeldCounter)
+                                                        Common.CreateWeldAt(CreatedObjects, m_iRodWeld, m_dRodWeldSize, ResWallMount, ResRod, RodPoints.Last, Vector3d.kXAxis, Vector3d.kYAxis, ResWeldCounter)
 
                                                         ' wall plate
                                                         Dim PlateXDirection As Vector3d = Common.GetVectorInverse(WallMountObject.CreatedXVector, False)
@@ -792,7 +790,7 @@ Public Class WallRail
                                                         ' wallcon
                                                         Select Case (m_iHolePattern)
                                                             Case 0
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, WallMountObject.CreatedOrigin, Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, Nothing)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, WallMountObject.CreatedOrigin, Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, Nothing)
                                                             Case 1
                                                                 Dim CircOrigin As Point3d = WallMountObject.CreatedOrigin
                                                                 Dim AngleOffset As Double = Common.DegreesToRadians(360.0 / m_iHolePattern_NX)
@@ -801,21 +799,21 @@ Public Class WallRail
                                                                     RadVector = RadVector.RotateBy(iRad * AngleOffset + Common.DegreesToRadians(m_dHolePattern_Rotation), PlateYDirection)
                                                                     Dim CircPoint As Point3d = Common.GetPointInDirection(CircOrigin, RadVector, m_dHolePattern_DX / 2.0)
 
-                                                                    CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, CircPoint, Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
+                                                                    CreateRectAnchorsAt(CreatedObjects, ResWallMount, CircPoint, Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
                                                                 Next
 
                                                             Case 2
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, -m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateZDirection, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, -m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateZDirection, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
 
                                                             Case 3 '× z  
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, -m_dHolePattern_DX / 2.0), PlateZDirection, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, -m_dHolePattern_DX / 2.0), PlateZDirection, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
 
                                                             Case 4 '× /
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, m_dHolePattern_DX / 2.0), PlateZDirection, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, -m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, m_dHolePattern_DX / 2.0), PlateZDirection, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, -m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
                                                         End Select
                                                     End If
 
@@ -825,43 +823,42 @@ Public Class WallRail
                                             Case 3 To 499
 
                                                 If polyBeamByCorners(index).Alignment = Common.WallRail_SegementData.HR_Seg_Align_Vertical Then Continue For
-                                                Seg0Points = GetRodPoints(sPointA, ptVector, polyBeamByCorners(index),
+                                                RodPoints = GetRodPoints(sPointA, ptVector, polyBeamByCorners(index),
                                                                          index2 * OutSpcSpacing + m_lstdStartOffset(index),
                                                                          VerticalOffSet, RodXDirInbound, RodYDirInbound, distance)
 
-                                                Dim Seg0BeamByCorners As New PolyBeamByCorners(m_sRodProfile)
-                                                Dim ResRodUsedAsSpecialPart_Seg0 As PolyBeam = Nothing
+                                                Dim RodBeamByCorners As New PolyBeamByCorners(m_sRodProfile)
+                                                Dim ResRod As PolyBeam = Nothing
 
-                                                Seg0BeamByCorners.AddPoints = Seg0Points
-                                                Seg0BeamByCorners.BendRadius = m_dRodBendRadius
-                                                Seg0BeamByCorners.InitialiseGeometry()
+                                                RodBeamByCorners.AddPoints = RodPoints
+                                                RodBeamByCorners.BendRadius = m_dRodBendRadius
+                                                RodBeamByCorners.InitialiseGeometry()
 
-                                                If (Seg0BeamByCorners.Create(AdumentCreatedObjects, ResRodUsedAsSpecialPart_Seg0, "Typical_Lacing", ResCrapCounter)) Then
+                                                If (RodBeamByCorners.Create(CreatedObjects, ResRod, "Typical_Lacing", ResSupportCounter)) Then
 
                                                     '*******************************************
                                                     ' calculate WallMount orientation at rod
-                                                    Dim WallMountObject As New CreateWallMount(Seg0Points.Last, ptVector, Common.GetVectorInverse(RodXDirInbound, False), RodYDirInbound)
+                                                    Dim WallMountObject As New CreateWallMount(RodPoints.Last, ptVector, Common.GetVectorInverse(RodXDirInbound, False), RodYDirInbound)
 
                                                     WallMountObject.WallMountType = Common.eWallMountType.eWallMount_SpecialPartPlusRod
                                                     WallMountObject.SpecialPartName = sConnector
 
-                                                    Dim ResProudBracket_Seg0 As SpecialPart = Nothing
-                                                    If (WallMountObject.Create(AdumentCreatedObjects, "Support", ResCrapCounter, ResProudBracket_Seg0)) Then
+                                                    Dim ResWallMount As SpecialPart = Nothing
+                                                    If (WallMountObject.Create(CreatedObjects, "Support", ResSupportCounter, ResWallMount)) Then
 
-                                                        Common.CreateWeldAt(AdumentCreatedObjects, m_iRodWeld, m_dRodWeldSize, RailPBeam, ResRodUsedAsSpecialPart_Seg0, Seg0Points.First, Vector3d.kXAxis, Vector3d.kYAxis, ResBracketCounter)
-                                                        Common.CreateWeldAt(AdumentCreatedObjects, m_iRodWeld, m_dRodWeldSize, ResProudBracket_Seg0, ResRodUsedAsSpecialPart_Seg0, Seg0Points.Last, Vector3d.kXAxis, Vector3d.kYAxis, ResBracketCounter)
+                                                        Common.CreateWeldAt(CreatedObjects, m_iRodWeld, m_dRodWeldSize, RailPBeam, ResRod, RodPoints.First, Vector3d.kXAxis, Vector3d.kYAxis, ResWeldCounter)
+                                                        Common.CreateWeldAt(CreatedObjects, m_iRodWeld, m_dRodWeldSize, ResWallMount, ResRod, RodPoints.Last, Vector3d.kXAxis, Vector3d.kYAxis, ResWeldCounter)
 
-                                                        Dim AnchorPointOnCrap As Vector3d = WallMountObject.CreatedXVector
+                                                        Dim AnchorXDirection As Vector3d = WallMountObject.CreatedXVector
                                                         Dim AnchorLine As Vector3d = WallMountObject.CreatedYVector
 
                                                         Dim BracketBasePlate As Vector3d = WallMountObject.CreatedZVector
-                                                        'single crap
                                                         ' wallcon
                                                         Select Case (m_iHolePattern)
                                                             Case 0
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, WallMountObject.CreatedOrigin, Common.GetVectorInverse(AnchorPointOnCrap, False), BracketBasePlate, ResAnchorCounter, Nothing)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, WallMountObject.CreatedOrigin, Common.GetVectorInverse(AnchorXDirection, False), BracketBasePlate, ResAnchorCounter, Nothing)
                                                             Case 1
-                                                                Dim RadiusVector As Vector3d = AnchorPointOnCrap
+                                                                Dim RadiusVector As Vector3d = AnchorXDirection
                                                                 Dim RDVec As Vector3d = BracketBasePlate
                                                                 Dim RDVec2 As Vector3d = AnchorLine
                                                                 Dim CircOrigin As Point3d = WallMountObject.CreatedOrigin
@@ -871,21 +868,21 @@ Public Class WallRail
                                                                     RadVector = RadVector.RotateBy(iRad * AngleOffset + Common.DegreesToRadians(m_dHolePattern_Rotation), RDVec2)
                                                                     Dim CircPoint As Point3d = Common.GetPointInDirection(CircOrigin, RadVector, m_dHolePattern_DX / 2.0)
 
-                                                                    CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, CircPoint, Common.GetVectorInverse(RadiusVector, False), RDVec, ResAnchorCounter, True)
+                                                                    CreateRectAnchorsAt(CreatedObjects, ResWallMount, CircPoint, Common.GetVectorInverse(RadiusVector, False), RDVec, ResAnchorCounter, True)
                                                                 Next
 
                                                             Case 2
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorPointOnCrap, -m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorPointOnCrap, False), BracketBasePlate, ResAnchorCounter, True)
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorPointOnCrap, m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorPointOnCrap, False), BracketBasePlate, ResAnchorCounter, True)
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(WallMountObject.CreatedOrigin, BracketBasePlate, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorPointOnCrap, False), BracketBasePlate, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorXDirection, -m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorXDirection, False), BracketBasePlate, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorXDirection, m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorXDirection, False), BracketBasePlate, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(WallMountObject.CreatedOrigin, BracketBasePlate, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorXDirection, False), BracketBasePlate, ResAnchorCounter, True)
 
                                                             Case 3 'z
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorPointOnCrap, -m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorPointOnCrap, False), BracketBasePlate, ResAnchorCounter, True)
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorPointOnCrap, m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorPointOnCrap, False), BracketBasePlate, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorXDirection, -m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorXDirection, False), BracketBasePlate, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorXDirection, m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorXDirection, False), BracketBasePlate, ResAnchorCounter, True)
 
                                                             Case 4 '/
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorPointOnCrap, m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorPointOnCrap, False), BracketBasePlate, ResAnchorCounter, True)
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResProudBracket_Seg0, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorPointOnCrap, -m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorPointOnCrap, False), BracketBasePlate, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorXDirection, m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorXDirection, False), BracketBasePlate, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorXDirection, -m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(AnchorXDirection, False), BracketBasePlate, ResAnchorCounter, True)
                                                         End Select
 
                                                         'wallcon
@@ -914,26 +911,26 @@ Public Class WallRail
                                                 WallMountObject.WallMountType = Common.eWallMountType.eWallMount_SpecialPart
                                                 WallMountObject.SpecialPartName = sConnector
 
-                                                Dim ResBracket_ConCon As SpecialPart = Nothing
-                                                If (WallMountObject.Create(AdumentCreatedObjects, "WallConnector", ResBottomMountPlateCounter, ResBracket_ConCon)) Then
-                                                    Common.CreateWeldAt(AdumentCreatedObjects, m_iRodWeld, m_dRodWeldSize, RailPBeam, ResBracket_ConCon, ConPoints.First, Vector3d.kXAxis, Vector3d.kYAxis, ResBracketCounter)
+                                                Dim ResConnector As SpecialPart = Nothing
+                                                If (WallMountObject.Create(CreatedObjects, "WallConnector", ResConnectorCounter, ResConnector)) Then
+                                                    Common.CreateWeldAt(CreatedObjects, m_iRodWeld, m_dRodWeldSize, RailPBeam, ResConnector, ConPoints.First, Vector3d.kXAxis, Vector3d.kYAxis, ResWeldCounter)
 
-                                                    Dim AnchorPointOnCrap As Vector3d = Nothing
+                                                    Dim AnchorXDirection As Vector3d = Nothing
                                                     Dim AnchorLine As Vector3d = Nothing
                                                     Dim BracketBasePlate As Vector3d = Nothing
 
                                                     Dim BracketBasePoint As Point3d
                                                     Select Case (m_dOffsetFromWall)
                                                         Case Is > 0.0
-                                                            AnchorPointOnCrap = WallMountObject.CreatedXVector
+                                                            AnchorXDirection = WallMountObject.CreatedXVector
                                                         Case Is < 0.0
-                                                            AnchorPointOnCrap = WallMountObject.CreatedXVector
+                                                            AnchorXDirection = WallMountObject.CreatedXVector
                                                         Case 0
                                                             Select Case (m_dRodConnectionHeight)
                                                                 Case Is > 0.0
-                                                                    AnchorPointOnCrap = WallMountObject.CreatedXVector
+                                                                    AnchorXDirection = WallMountObject.CreatedXVector
                                                                 Case Is < 0.0
-                                                                    AnchorPointOnCrap = Common.GetVectorInverse(WallMountObject.CreatedXVector, False)
+                                                                    AnchorXDirection = Common.GetVectorInverse(WallMountObject.CreatedXVector, False)
                                                             End Select
 
                                                     End Select
@@ -941,16 +938,16 @@ Public Class WallRail
                                                     BracketBasePlate = WallMountObject.CreatedZVector
 
                                                     BracketBasePoint = Common.GetPointInDirection(Common.GetPointInDirection(
-                                                                                Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorPointOnCrap, BracketXOffset),
+                                                                                Common.GetPointInDirection(WallMountObject.CreatedOrigin, AnchorXDirection, BracketXOffset),
                                                                                 WallMountObject.CreatedZVector, -BracketYOffset),
                                                                             If(m_dOffsetFromWall < 0.0, Common.GetVectorInverse(WallMountObject.CreatedYVector, False), WallMountObject.CreatedYVector), m_dOffsetFromWall)
 
                                                     ' wallcon
                                                     Select Case (m_iHolePattern)
                                                         Case 0
-                                                            CreateRectAnchorsAt(AdumentCreatedObjects, ResBracket_ConCon, BracketBasePoint, AnchorPointOnCrap, BracketBasePlate, ResAnchorCounter, Nothing)
+                                                            CreateRectAnchorsAt(CreatedObjects, ResConnector, BracketBasePoint, AnchorXDirection, BracketBasePlate, ResAnchorCounter, Nothing)
                                                         Case 1
-                                                            Dim RadiusVector As Vector3d = AnchorPointOnCrap
+                                                            Dim RadiusVector As Vector3d = AnchorXDirection
                                                             Dim RDVec As Vector3d = Common.GetVectorInverse(BracketBasePlate, False)
                                                             Dim RDVec2 As Vector3d = AnchorLine
                                                             Dim CircOrigin As Point3d = BracketBasePoint
@@ -960,20 +957,20 @@ Public Class WallRail
                                                                 RadVector = RadVector.RotateBy(iRad * AngleOffset + Common.DegreesToRadians(m_dHolePattern_Rotation), RDVec2)
                                                                 Dim CircPoint As Point3d = Common.GetPointInDirection(CircOrigin, RadVector, m_dHolePattern_DX / 2.0)
 
-                                                                CreateRectAnchorsAt(AdumentCreatedObjects, ResBracket_ConCon, CircPoint, Common.GetVectorInverse(RadiusVector, False), RDVec, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResConnector, CircPoint, Common.GetVectorInverse(RadiusVector, False), RDVec, ResAnchorCounter, True)
                                                             Next
                                                         Case 2
-                                                            CreateRectAnchorsAt(AdumentCreatedObjects, ResBracket_ConCon, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorPointOnCrap, m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), AnchorPointOnCrap, BracketBasePlate, ResAnchorCounter, True)
-                                                            CreateRectAnchorsAt(AdumentCreatedObjects, ResBracket_ConCon, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorPointOnCrap, -m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), AnchorPointOnCrap, BracketBasePlate, ResAnchorCounter, True)
-                                                            CreateRectAnchorsAt(AdumentCreatedObjects, ResBracket_ConCon, Common.GetPointInDirection(BracketBasePoint, BracketBasePlate, -m_dHolePattern_DY / 2.0), AnchorPointOnCrap, BracketBasePlate, ResAnchorCounter, True)
+                                                            CreateRectAnchorsAt(CreatedObjects, ResConnector, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorXDirection, m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), AnchorXDirection, BracketBasePlate, ResAnchorCounter, True)
+                                                            CreateRectAnchorsAt(CreatedObjects, ResConnector, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorXDirection, -m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), AnchorXDirection, BracketBasePlate, ResAnchorCounter, True)
+                                                            CreateRectAnchorsAt(CreatedObjects, ResConnector, Common.GetPointInDirection(BracketBasePoint, BracketBasePlate, -m_dHolePattern_DY / 2.0), AnchorXDirection, BracketBasePlate, ResAnchorCounter, True)
 
                                                         Case 3 'z
-                                                            CreateRectAnchorsAt(AdumentCreatedObjects, ResBracket_ConCon, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorPointOnCrap, m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), AnchorPointOnCrap, BracketBasePlate, ResAnchorCounter, True)
-                                                            CreateRectAnchorsAt(AdumentCreatedObjects, ResBracket_ConCon, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorPointOnCrap, -m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), AnchorPointOnCrap, BracketBasePlate, ResAnchorCounter, True)
+                                                            CreateRectAnchorsAt(CreatedObjects, ResConnector, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorXDirection, m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), AnchorXDirection, BracketBasePlate, ResAnchorCounter, True)
+                                                            CreateRectAnchorsAt(CreatedObjects, ResConnector, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorXDirection, -m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), AnchorXDirection, BracketBasePlate, ResAnchorCounter, True)
 
                                                         Case 4 '/
-                                                            CreateRectAnchorsAt(AdumentCreatedObjects, ResBracket_ConCon, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorPointOnCrap, -m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), AnchorPointOnCrap, BracketBasePlate, ResAnchorCounter, True)
-                                                            CreateRectAnchorsAt(AdumentCreatedObjects, ResBracket_ConCon, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorPointOnCrap, m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), AnchorPointOnCrap, BracketBasePlate, ResAnchorCounter, True)
+                                                            CreateRectAnchorsAt(CreatedObjects, ResConnector, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorXDirection, -m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), AnchorXDirection, BracketBasePlate, ResAnchorCounter, True)
+                                                            CreateRectAnchorsAt(CreatedObjects, ResConnector, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorXDirection, m_dHolePattern_DX / 2.0), BracketBasePlate, -m_dHolePattern_DY / 2.0), AnchorXDirection, BracketBasePlate, ResAnchorCounter, True)
                                                     End Select
                                                     'wallcon
 
@@ -994,7 +991,7 @@ Public Class WallRail
 
         ' Runs after the Try block, so objects collected before an exception are still handed
         ' to the joint.
-        given.SetCreatedObjects(AdumentCreatedObjects, True)
+        given.SetCreatedObjects(CreatedObjects, True)
     End Sub
 
     ''' <summary>
