@@ -366,8 +366,8 @@ Public Class WallRail
             ' list is handed to the joint.
             If inputs.Count > 1 AndAlso Not String.IsNullOrWhiteSpace(m_sRailProfile) AndAlso
                     Not String.IsNullOrWhiteSpace(m_sRodProfile) Then
-                '×-----------------------------------------------
-                '× rail is a polybeam
+                '-----------------------------------------------
+                'rail is a polybeam
                 Dim polyBeamByCorners As New PolyBeamByCorners(m_sRailProfile)
                 ' Inputs are the points stored by Query, in picking order, and that order
                 ' defines the rail path.
@@ -401,7 +401,7 @@ Public Class WallRail
                         ' keep only the user's sign. For example -200 with a BlockOffsetToWall
                         ' of 85 becomes -85. This writes the member field, so the value saved
                         ' afterwards is the table magnitude.
-                        If (m_iWallPlateType >= 500) Then
+                        If (m_iWallPlateType >= Common.eWallMountType.eWallMount_SpecialPart) Then
                             Dim TempOffset As Double = Math.Abs(SpecialPartRows(0)("BlockOffsetToWall"))
                             m_dOffsetFromWall = If(m_dOffsetFromWall < 0.0, -TempOffset, TempOffset)
                             BracketYOffset = SpecialPartRows(0)("AnchorYOffset")
@@ -419,7 +419,7 @@ Public Class WallRail
                     ' ResGrabRail. 1 builds a single PolyBeam that all rods weld to. Any other
                     ' value creates nothing.
                     Select Case m_iAsPolyBeam
-                        Case 0 '×-----------------------------------------------------
+                        Case 0 '-----------------------------------------------------
 
                             Dim ResGrabRail As New List(Of FilerObject)
                             If polyBeamByCorners.Create(CreatedObjects,
@@ -432,7 +432,7 @@ Public Class WallRail
                                     Dim sPointA As Point3d = polyBeamByCorners.PointsOffset(index)
                                     Dim ptVector As Vector3d = polyBeamByCorners.PointsOffset(index + 1).Subtract(sPointA)
                                     Dim OutSpcSpacing As Double = 0.0
-                                    Dim OutSpcCount As Integer = 0.0
+                                    Dim OutSpcCount As Integer = 0
 
                                     Dim distance As Double = 0.0
                                     ' Support k sits at StartOffset + k * spacing from the
@@ -523,11 +523,11 @@ Public Class WallRail
                                                                 CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
                                                                 CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateZDirection, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
 
-                                                            Case 3 '× z  
+                                                            Case 3 'z
                                                                 CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, -m_dHolePattern_DX / 2.0), PlateZDirection, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
                                                                 CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
 
-                                                            Case 4 '× /
+                                                            Case 4 '/
                                                                 CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, m_dHolePattern_DX / 2.0), PlateZDirection, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
                                                                 CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, -m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
                                                         End Select
@@ -575,17 +575,14 @@ Public Class WallRail
                                                             Case 0
                                                                 CreateRectAnchorsAt(CreatedObjects, ResWallMount, WallMountObject.CreatedOrigin, Common.GetVectorInverse(AnchorXDirection, False), BracketBasePlate, ResAnchorCounter, Nothing)
                                                             Case 1
-                                                                Dim RadiusVector As Vector3d = AnchorXDirection
-                                                                Dim RDVec As Vector3d = BracketBasePlate
-                                                                Dim RDVec2 As Vector3d = AnchorLine
                                                                 Dim CircOrigin As Point3d = WallMountObject.CreatedOrigin
                                                                 Dim AngleOffset As Double = Common.DegreesToRadians(360.0 / m_iHolePattern_NX)
                                                                 For iRad As Integer = 0 To m_iHolePattern_NX - 1
-                                                                    Dim RadVector As New Vector3d(RadiusVector)
-                                                                    RadVector = RadVector.RotateBy(iRad * AngleOffset + Common.DegreesToRadians(m_dHolePattern_Rotation), RDVec2)
+                                                                    Dim RadVector As New Vector3d(AnchorXDirection)
+                                                                    RadVector = RadVector.RotateBy(iRad * AngleOffset + Common.DegreesToRadians(m_dHolePattern_Rotation), AnchorLine)
                                                                     Dim CircPoint As Point3d = Common.GetPointInDirection(CircOrigin, RadVector, m_dHolePattern_DX / 2.0)
 
-                                                                    CreateRectAnchorsAt(CreatedObjects, ResWallMount, CircPoint, Common.GetVectorInverse(RadiusVector, False), RDVec, ResAnchorCounter, True)
+                                                                    CreateRectAnchorsAt(CreatedObjects, ResWallMount, CircPoint, Common.GetVectorInverse(AnchorXDirection, False), BracketBasePlate, ResAnchorCounter, True)
                                                                 Next
 
                                                             Case 2
@@ -610,7 +607,7 @@ Public Class WallRail
                                             ' Connector types have no rod. The connector is
                                             ' welded straight to the rail, and that is the only
                                             ' weld.
-                                            Case Is >= 500
+                                            Case Is >= Common.eWallMountType.eWallMount_SpecialPart
 
                                                 If polyBeamByCorners(index).Alignment = Common.WallRail_SegementData.HR_Seg_Align_Vertical Then Continue For
 
@@ -685,20 +682,18 @@ Public Class WallRail
                                                         Case 0
                                                             CreateRectAnchorsAt(CreatedObjects, ResConnector, BracketBasePoint, AnchorXDirection, BracketBasePlate, ResAnchorCounter, Nothing)
                                                         Case 1
-                                                            Dim RadiusVector As Vector3d = AnchorXDirection
                                                             ' Unlike the 3 to 499 branch, the bolt Y direction
                                                             ' for the circle is the reversed base-plate
                                                             ' direction.
-                                                            Dim RDVec As Vector3d = Common.GetVectorInverse(BracketBasePlate, False)
-                                                            Dim RDVec2 As Vector3d = AnchorLine
+                                                            Dim BoltYDirection As Vector3d = Common.GetVectorInverse(BracketBasePlate, False)
                                                             Dim CircOrigin As Point3d = BracketBasePoint
                                                             Dim AngleOffset As Double = Common.DegreesToRadians(360.0 / m_iHolePattern_NX)
                                                             For iRad As Integer = 0 To m_iHolePattern_NX - 1
-                                                                Dim RadVector As New Vector3d(RadiusVector)
-                                                                RadVector = RadVector.RotateBy(iRad * AngleOffset + Common.DegreesToRadians(m_dHolePattern_Rotation), RDVec2)
+                                                                Dim RadVector As New Vector3d(AnchorXDirection)
+                                                                RadVector = RadVector.RotateBy(iRad * AngleOffset + Common.DegreesToRadians(m_dHolePattern_Rotation), AnchorLine)
                                                                 Dim CircPoint As Point3d = Common.GetPointInDirection(CircOrigin, RadVector, m_dHolePattern_DX / 2.0)
 
-                                                                CreateRectAnchorsAt(CreatedObjects, ResConnector, CircPoint, Common.GetVectorInverse(RadiusVector, False), RDVec, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResConnector, CircPoint, Common.GetVectorInverse(AnchorXDirection, False), BoltYDirection, ResAnchorCounter, True)
                                                             Next
                                                         Case 2
                                                             ' In this branch pattern 2 puts the pair at +DY/2
@@ -728,7 +723,7 @@ Public Class WallRail
 
                             End If
 
-                        Case 1 '×-----------------------------------------------------
+                        Case 1 '-----------------------------------------------------
 
                             Dim RailPBeam As PolyBeam = Nothing
                             ' The single-beam overload takes no weld settings. Rods are welded
@@ -740,7 +735,7 @@ Public Class WallRail
                                     Dim ptVector As Vector3d = polyBeamByCorners.PointsOffset(index + 1).Subtract(sPointA)
 
                                     Dim OutSpcSpacing As Double = 0.0
-                                    Dim OutSpcCount As Integer = 0.0
+                                    Dim OutSpcCount As Integer = 0
 
                                     Dim distance As Double = 0.0
                                     Common.GetWallPlateSpacingCount(polyBeamByCorners.PointsOffset(index), polyBeamByCorners.PointsOffset(index + 1), m_lstdStartOffset(index), m_lstdEndOffset(index), m_lstdMaxSpacing(index), OutSpcSpacing, OutSpcCount)
@@ -807,11 +802,11 @@ Public Class WallRail
                                                                 CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
                                                                 CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateZDirection, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
 
-                                                            Case 3 '× z  
+                                                            Case 3 'z
                                                                 CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, -m_dHolePattern_DX / 2.0), PlateZDirection, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
                                                                 CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
 
-                                                            Case 4 '× /
+                                                            Case 4 '/
                                                                 CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, m_dHolePattern_DX / 2.0), PlateZDirection, m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
                                                                 CreateRectAnchorsAt(CreatedObjects, ResWallMount, Common.GetPointInDirection(Common.GetPointInDirection(WallMountObject.CreatedOrigin, PlateXDirection, -m_dHolePattern_DX / 2.0), PlateZDirection, -m_dHolePattern_DY / 2.0), Common.GetVectorInverse(PlateXDirection, False), PlateZDirection, ResAnchorCounter, True)
                                                         End Select
@@ -858,17 +853,14 @@ Public Class WallRail
                                                             Case 0
                                                                 CreateRectAnchorsAt(CreatedObjects, ResWallMount, WallMountObject.CreatedOrigin, Common.GetVectorInverse(AnchorXDirection, False), BracketBasePlate, ResAnchorCounter, Nothing)
                                                             Case 1
-                                                                Dim RadiusVector As Vector3d = AnchorXDirection
-                                                                Dim RDVec As Vector3d = BracketBasePlate
-                                                                Dim RDVec2 As Vector3d = AnchorLine
                                                                 Dim CircOrigin As Point3d = WallMountObject.CreatedOrigin
                                                                 Dim AngleOffset As Double = Common.DegreesToRadians(360.0 / m_iHolePattern_NX)
                                                                 For iRad As Integer = 0 To m_iHolePattern_NX - 1
-                                                                    Dim RadVector As New Vector3d(RadiusVector)
-                                                                    RadVector = RadVector.RotateBy(iRad * AngleOffset + Common.DegreesToRadians(m_dHolePattern_Rotation), RDVec2)
+                                                                    Dim RadVector As New Vector3d(AnchorXDirection)
+                                                                    RadVector = RadVector.RotateBy(iRad * AngleOffset + Common.DegreesToRadians(m_dHolePattern_Rotation), AnchorLine)
                                                                     Dim CircPoint As Point3d = Common.GetPointInDirection(CircOrigin, RadVector, m_dHolePattern_DX / 2.0)
 
-                                                                    CreateRectAnchorsAt(CreatedObjects, ResWallMount, CircPoint, Common.GetVectorInverse(RadiusVector, False), RDVec, ResAnchorCounter, True)
+                                                                    CreateRectAnchorsAt(CreatedObjects, ResWallMount, CircPoint, Common.GetVectorInverse(AnchorXDirection, False), BracketBasePlate, ResAnchorCounter, True)
                                                                 Next
 
                                                             Case 2
@@ -889,7 +881,7 @@ Public Class WallRail
 
                                                     End If
                                                 End If
-                                            Case Is >= 500
+                                            Case Is >= Common.eWallMountType.eWallMount_SpecialPart
                                                 If polyBeamByCorners(index).Alignment = Common.WallRail_SegementData.HR_Seg_Align_Vertical Then Continue For
 
                                                 Dim ConPoints As List(Of Point3d) = _
@@ -947,17 +939,15 @@ Public Class WallRail
                                                         Case 0
                                                             CreateRectAnchorsAt(CreatedObjects, ResConnector, BracketBasePoint, AnchorXDirection, BracketBasePlate, ResAnchorCounter, Nothing)
                                                         Case 1
-                                                            Dim RadiusVector As Vector3d = AnchorXDirection
-                                                            Dim RDVec As Vector3d = Common.GetVectorInverse(BracketBasePlate, False)
-                                                            Dim RDVec2 As Vector3d = AnchorLine
+                                                            Dim BoltYDirection As Vector3d = Common.GetVectorInverse(BracketBasePlate, False)
                                                             Dim CircOrigin As Point3d = BracketBasePoint
                                                             Dim AngleOffset As Double = Common.DegreesToRadians(360.0 / m_iHolePattern_NX)
                                                             For iRad As Integer = 0 To m_iHolePattern_NX - 1
-                                                                Dim RadVector As New Vector3d(RadiusVector)
-                                                                RadVector = RadVector.RotateBy(iRad * AngleOffset + Common.DegreesToRadians(m_dHolePattern_Rotation), RDVec2)
+                                                                Dim RadVector As New Vector3d(AnchorXDirection)
+                                                                RadVector = RadVector.RotateBy(iRad * AngleOffset + Common.DegreesToRadians(m_dHolePattern_Rotation), AnchorLine)
                                                                 Dim CircPoint As Point3d = Common.GetPointInDirection(CircOrigin, RadVector, m_dHolePattern_DX / 2.0)
 
-                                                                CreateRectAnchorsAt(CreatedObjects, ResConnector, CircPoint, Common.GetVectorInverse(RadiusVector, False), RDVec, ResAnchorCounter, True)
+                                                                CreateRectAnchorsAt(CreatedObjects, ResConnector, CircPoint, Common.GetVectorInverse(AnchorXDirection, False), BoltYDirection, ResAnchorCounter, True)
                                                             Next
                                                         Case 2
                                                             CreateRectAnchorsAt(CreatedObjects, ResConnector, Common.GetPointInDirection(Common.GetPointInDirection(BracketBasePoint, AnchorXDirection, m_dHolePattern_DX / 2.0), BracketBasePlate, m_dHolePattern_DY / 2.0), AnchorXDirection, BracketBasePlate, ResAnchorCounter, True)
@@ -1091,8 +1081,8 @@ Public Class WallRail
             m_dRodConnectionHeight = 150.0
             m_dRodBendRadius = 50.0
 
-            m_iConPerpToRail = 0 '×0 as specialpart, rod is bend to wallplate 1 it is normal to rail
-            m_iWallPlateType = Common.eWallMountType.eWallMount_Rectangular '×0 no plate, 1 rectangular plate, 2 bended plate
+            m_iConPerpToRail = 0 '0 as specialpart, rod is bend to wallplate 1 it is normal to rail
+            m_iWallPlateType = Common.eWallMountType.eWallMount_Rectangular '0 rectangular plate, 1 circular plate, 2 triangular plate
             m_dWallPlateThickness = 10.0
             m_dWallPlate_Width_Y = 150.0
             m_dWallPlate_Length_X = 110.0
@@ -1196,11 +1186,11 @@ Public Class WallRail
         Dim AnchorPattern As New AnchorPattern(InsertOrigin, XVec, YVec)
         If Not IsNothing(AnchorPattern) Then
             AnchorPattern.BoundedSide = AnchorPattern.eBoundedSide.kNoBoundedSide
-            DirectCast(AnchorPattern, ScrewBoltPattern).Standard = Me.sAnchorType
-            DirectCast(AnchorPattern, ScrewBoltPattern).Grade = Me.sAnchorGrade
-            DirectCast(AnchorPattern, ScrewBoltPattern).BoltAssembly = Me.sAnchorAss
-            DirectCast(AnchorPattern, ScrewBoltPattern).ScrewDiameter = Me.dAnchorDia
-            DirectCast(AnchorPattern, ScrewBoltPattern).ScrewLength = Me.dAnchorLength
+            AnchorPattern.Standard = Me.sAnchorType
+            AnchorPattern.Grade = Me.sAnchorGrade
+            AnchorPattern.BoltAssembly = Me.sAnchorAss
+            AnchorPattern.ScrewDiameter = Me.dAnchorDia
+            AnchorPattern.ScrewLength = Me.dAnchorLength
 
             ' A single bolt ignores NX and NY, but Dx and Dy are still set from the hole
             ' pattern.
@@ -1230,11 +1220,11 @@ Public Class WallRail
         If Not IsNothing(AnchorPattern) Then
             AnchorPattern.BoundedSide = AnchorPattern.eBoundedSide.kNoBoundedSide
             AnchorPattern.Radius = m_dHolePattern_DX
-            DirectCast(AnchorPattern, ScrewBoltPattern).Standard = Me.sAnchorType
-            DirectCast(AnchorPattern, ScrewBoltPattern).Grade = Me.sAnchorGrade
-            DirectCast(AnchorPattern, ScrewBoltPattern).BoltAssembly = Me.sAnchorAss
-            DirectCast(AnchorPattern, ScrewBoltPattern).ScrewDiameter = Me.dAnchorDia
-            DirectCast(AnchorPattern, ScrewBoltPattern).ScrewLength = Me.dAnchorLength
+            AnchorPattern.Standard = Me.sAnchorType
+            AnchorPattern.Grade = Me.sAnchorGrade
+            AnchorPattern.BoltAssembly = Me.sAnchorAss
+            AnchorPattern.ScrewDiameter = Me.dAnchorDia
+            AnchorPattern.ScrewLength = Me.dAnchorLength
 
             AnchorPattern.Nx = m_iHolePattern_NX
             Common.FinalizeObjectAsCreatedObjectInformaiton(AnchorPattern, CreatedEntityCollection, "Anchor_Bolt", AnchorNo)
@@ -1263,7 +1253,7 @@ Public Class WallRail
         Zaxis = DirectionVector.CrossProduct(Yaxis)
 
         Dim dRodLeghthAdjust As Double = 0.0
-        If (m_iWallPlateType < 500) Then
+        If (m_iWallPlateType < Common.eWallMountType.eWallMount_SpecialPart) Then
             Dim RailProfileType = ProfilesManager.GetProfileType(New ProfileName(m_sRailProfile))
 
             ' Zero offset with a non-zero height gives a rod that only rises or drops from the
@@ -1274,7 +1264,7 @@ Public Class WallRail
                 Select Case (m_iConPerpToRail)
                     Case 0
                         If (SegDat.Alignment <> Common.WallRail_SegementData.HR_Seg_Align_Vertical) Then
-                            If (SegDat.Alignment = 0) Then '  HR_Seg_Align_Horizontal
+                            If (SegDat.Alignment = Common.WallRail_SegementData.HR_Seg_Align_Horizontal) Then
                                 ' On a horizontal segment the rod start moves half the rail
                                 ' depth towards the connection side, so the rod begins at the
                                 ' rail surface. For example H1 42.4 gives 21.2.
