@@ -133,13 +133,10 @@ Public Module Common
         Dim xvec As New Vector3d
         Dim yvec As New Vector3d
         Dim zvec As New Vector3d
-        Dim returnVec As Point3d
 
         passedMatrix.GetCoordSystem(WorkPoint, xvec, yvec, zvec)
 
-        returnVec = WorkPoint
-
-        Return returnVec
+        Return WorkPoint
 
     End Function
 
@@ -235,24 +232,24 @@ Public Module Common
     ''' The string holds the class and the name joined by the separator. The name is part 1, so a
     ''' string without the separator makes GetProfileName throw.
     ''' </summary>
-    Public Function GetProfileClass(passedPoint As String) As String
+    Public Function GetProfileClass(ProfileString As String) As String
         Const ProfileStringSeperator = "#@§@#"
 
-        Dim PointParts() As String
-        PointParts = passedPoint.Split(ProfileStringSeperator)
+        Dim ProfileParts() As String
+        ProfileParts = ProfileString.Split(ProfileStringSeperator)
 
-        Return PointParts(0)
+        Return ProfileParts(0)
 
     End Function
 
-    Public Function GetProfileName(passedPoint As String) As String
+    Public Function GetProfileName(ProfileString As String) As String
 
         Const ProfileStringSeperator = "#@§@#"
 
-        Dim PointParts() As String
-        PointParts = passedPoint.Split(ProfileStringSeperator)
+        Dim ProfileParts() As String
+        ProfileParts = ProfileString.Split(ProfileStringSeperator)
 
-        Return PointParts(1)
+        Return ProfileParts(1)
 
     End Function
 
@@ -361,12 +358,12 @@ Public Module Common
     End Function
 
     ''' <summary>
-    ''' On success ThreePlaneList gains seven planes, appended in this order: the web plane at the
+    ''' On success PlaneList gains seven planes, appended in this order: the web plane at the
     ''' start point, then the web plane shifted +BeamGaugeOffset and -BeamGaugeOffset. Next come
     ''' planes OffsetFromWeb beyond the first and last web-ray hits. Last are planes through the
     ''' highest and lowest Z hits of the flange ray. The list is not cleared first.
     ''' </summary>
-    Public Function GetPlanes(PassedObject As Beam, ByRef ThreePlaneList As List(Of Plane), OffsetFromWeb As Double, BeamGaugeOffset As Double) As Boolean
+    Public Function GetPlanes(PassedObject As Beam, ByRef PlaneList As List(Of Plane), OffsetFromWeb As Double, BeamGaugeOffset As Double) As Boolean
 
         Dim BeamCenterPoint As Point3d
         BeamCenterPoint = PassedObject.CenterPoint
@@ -410,12 +407,12 @@ Public Module Common
         ' If this ray hits but the flange ray does not, five planes are already in the list and
         ' the function still returns False.
         If MyIntersector.IntersectWith(VisualCenterPoint, WorldPerpendicular, Hits) = True Then
-            ThreePlaneList.Add(New Plane(Common.GetPointInDirection(BeamStartPoint, WorldPerpendicular, 0), WorldPerpendicular))  'Original web plane.
-            ThreePlaneList.Add(New Plane(Common.GetPointInDirection(BeamStartPoint, WorldPerpendicular, BeamGaugeOffset), WorldPerpendicular))
-            ThreePlaneList.Add(New Plane(Common.GetPointInDirection(BeamStartPoint, WorldPerpendicular.Negate, BeamGaugeOffset), WorldPerpendicular.Negate))
+            PlaneList.Add(New Plane(Common.GetPointInDirection(BeamStartPoint, WorldPerpendicular, 0), WorldPerpendicular))  'Original web plane.
+            PlaneList.Add(New Plane(Common.GetPointInDirection(BeamStartPoint, WorldPerpendicular, BeamGaugeOffset), WorldPerpendicular))
+            PlaneList.Add(New Plane(Common.GetPointInDirection(BeamStartPoint, WorldPerpendicular.Negate, BeamGaugeOffset), WorldPerpendicular.Negate))
 
-            ThreePlaneList.Add(New Plane(Common.GetPointInDirection(MyIntersector.GetFirst, WorldPerpendicular, OffsetFromWeb), WorldPerpendicular))
-            ThreePlaneList.Add(New Plane(Common.GetPointInDirection(MyIntersector.GetLast, WorldPerpendicular.Negate, OffsetFromWeb), WorldPerpendicular.Negate))
+            PlaneList.Add(New Plane(Common.GetPointInDirection(MyIntersector.GetFirst, WorldPerpendicular, OffsetFromWeb), WorldPerpendicular))
+            PlaneList.Add(New Plane(Common.GetPointInDirection(MyIntersector.GetLast, WorldPerpendicular.Negate, OffsetFromWeb), WorldPerpendicular.Negate))
 
             Dim IntersectFlange As IntersectionRay
             IntersectFlange = New IntersectionRay(PassedObject, Autodesk.AdvanceSteel.Modeler.BodyContext.eBodyContext.kNormal)
@@ -424,8 +421,8 @@ Public Module Common
 
                 ' Both planes share WorldUpVec as normal, so only their place in the list tells
                 ' top from bottom.
-                ThreePlaneList.Add(New Plane(IntersectFlange.GetHighestZPoint, WorldUpVec))
-                ThreePlaneList.Add(New Plane(IntersectFlange.GetLowestZPoint, WorldUpVec))
+                PlaneList.Add(New Plane(IntersectFlange.GetHighestZPoint, WorldUpVec))
+                PlaneList.Add(New Plane(IntersectFlange.GetLowestZPoint, WorldUpVec))
 
                 FoundIntersection = True
             End If

@@ -82,7 +82,7 @@ Public Class CreateWallMount
 	Public Function GetScaledValue(Offset As Double) As Double
 		Return Offset * GetSPScaleBasedOnInunits()
 	End Function
-	Public Property PlatePlate As Plane
+	Public Property PlatePlane As Plane
 		Get
 			Return m_pPlanePlate
 		End Get

@@ -306,29 +306,28 @@ Public Class PolyBeamByCorners
                         Case Else
                             'adding mid points (2 at a time for vertex points)
                             PreviousPoint = m_lstOffsetCornerPoints.Item(PointCount - 1)
-                            Dim OffSetVector3 = m_lstOffsetCornerPoints.Item(PointCount + 1)
+                            Dim NextPoint = m_lstOffsetCornerPoints.Item(PointCount + 1)
 
                             OffSetVector1 = PreviousPoint.Subtract(Point)
-                            OffSetVector2 = OffSetVector3.Subtract(Point)
+                            OffSetVector2 = NextPoint.Subtract(Point)
 
                             Dim VertexNormal As Vector3d = OffSetVector2.CrossProduct(OffSetVector1)
 
                             Dim XOffSetVector2 As Vector3d = OffSetVector2.CrossProduct(VertexNormal)
                             Dim dAngle As Double = OffSetVector1.GetAngleTo(OffSetVector2)
 
-                            'india
-                            Dim IndiaOffset As Double = m_dBendRadius / Math.Tan(dAngle / 2)
+                            Dim TangentOffset As Double = m_dBendRadius / Math.Tan(dAngle / 2)
 
                             ' A non-zero corner shortening replaces this distance, but the arc
                             ' still keeps m_dBendRadius.
                             If Not m_dCornerShortening = 0 Then
-                                IndiaOffset = m_dCornerShortening
+                                TangentOffset = m_dCornerShortening
                             End If
 
                             'add point
-                            m_arrMyPoints(MyCount) = GetPointInDirection(Point, OffSetVector1, IndiaOffset)
+                            m_arrMyPoints(MyCount) = GetPointInDirection(Point, OffSetVector1, TangentOffset)
                             MyCount += 1
-                            m_arrMyPoints(MyCount) = GetPointInDirection(Point, OffSetVector2, IndiaOffset)
+                            m_arrMyPoints(MyCount) = GetPointInDirection(Point, OffSetVector2, TangentOffset)
 
                             ' The arc centre lies the bend radius away from the second tangent
                             ' point, perpendicular to the outgoing leg and on the inside of the

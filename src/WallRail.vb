@@ -477,7 +477,7 @@ Public Class WallRail
                                                     ' along RodYDirInbound by OffsetFromWall -
                                                     ' WallPlate_Offset_Z. Its normal is the reversed rod
                                                     ' X direction.
-                                                    WallMountObject.PlatePlate = New Plane(Common.GetPointInDirection(RodPoints.Last, RodYDirInbound, m_dOffsetFromWall - m_dWallPlate_Offset_Z), RodXDirInbound.Negate)    'where the Wall Plate is located, Param = Center Location and Normal of Plate 
+                                                    WallMountObject.PlatePlane = New Plane(Common.GetPointInDirection(RodPoints.Last, RodYDirInbound, m_dOffsetFromWall - m_dWallPlate_Offset_Z), RodXDirInbound.Negate)    'where the Wall Plate is located, Param = Center Location and Normal of Plate 
                                                     WallMountObject.PlateDetails(m_dWallPlateThickness, m_dWallPlate_Length_X, m_dWallPlate_Width_Y, m_dWallPlate_Offset_X, m_dWallPlate_Offset_Y, m_dWallPlate_Offset_Z)
 
                                                     Dim ResWallMount As Plate = Nothing
@@ -769,7 +769,7 @@ Public Class WallRail
                                                     Dim WallMountObject As New CreateWallMount(RodPoints.Last, ptVector, RodXDirInbound.Negate, RodYDirInbound)
                                                     WallMountObject.WallMountType = m_iWallPlateType
 
-                                                    WallMountObject.PlatePlate = New Plane(Common.GetPointInDirection(RodPoints.Last, RodYDirInbound, m_dOffsetFromWall - m_dWallPlate_Offset_Z), RodXDirInbound.Negate)    'where the Wall Plate is located, Param = Center Location and Normal of Plate 
+                                                    WallMountObject.PlatePlane = New Plane(Common.GetPointInDirection(RodPoints.Last, RodYDirInbound, m_dOffsetFromWall - m_dWallPlate_Offset_Z), RodXDirInbound.Negate)    'where the Wall Plate is located, Param = Center Location and Normal of Plate 
                                                     WallMountObject.PlateDetails(m_dWallPlateThickness, m_dWallPlate_Length_X, m_dWallPlate_Width_Y, m_dWallPlate_Offset_X, m_dWallPlate_Offset_Y, m_dWallPlate_Offset_Z)
 
                                                     Dim ResWallMount As Plate = Nothing
