@@ -158,20 +158,20 @@ Public Class CreateWallMount
 					' filleted at radius Length / 2, so the fillets meet and form a disc of
 					' diameter Length. For example, Length 200 gives a 200 x 200 square with
 					' four radius-100 fillets. Width plays no part.
-					Dim mAXRadialFillet As New Modelling.PlateFeatVertFillet(0, iRow, m_dLength / 2)
-					mAXRadialFillet.FilletType = 0
-					If Not IsNothing(mAXRadialFillet) Then
-						FinalizeObjectAsCreatedObjectInformaiton(mAXRadialFillet, CreatedEntityCollection, "Feature", RoleNo)
-						WallPlate.AddFeature(mAXRadialFillet)
+					Dim RadialFillet As New Modelling.PlateFeatVertFillet(0, iRow, m_dLength / 2)
+					RadialFillet.FilletType = 0
+					If Not IsNothing(RadialFillet) Then
+						FinalizeObjectAsCreatedObjectInformaiton(RadialFillet, CreatedEntityCollection, "Feature", RoleNo)
+						WallPlate.AddFeature(RadialFillet)
 					End If
 				Next
 			ElseIf CornerTreatment < 3 Then
 				For iRow As Integer = 0 To ThePlatePoints.Count - 1
-					Dim mAXFillet As New Modelling.PlateFeatVertFillet(0, iRow, CornerTreatmentValue)
-					mAXFillet.FilletType = CornerTreatment
-					If Not IsNothing(mAXFillet) Then
-						FinalizeObjectAsCreatedObjectInformaiton(mAXFillet, CreatedEntityCollection, "Feature", RoleNo)
-						WallPlate.AddFeature(mAXFillet)
+					Dim CornerFillet As New Modelling.PlateFeatVertFillet(0, iRow, CornerTreatmentValue)
+					CornerFillet.FilletType = CornerTreatment
+					If Not IsNothing(CornerFillet) Then
+						FinalizeObjectAsCreatedObjectInformaiton(CornerFillet, CreatedEntityCollection, "Feature", RoleNo)
+						WallPlate.AddFeature(CornerFillet)
 					End If
 				Next
 			End If
@@ -227,37 +227,37 @@ Public Class CreateWallMount
 	Private Function GetPlatePointsWCS(ByVal Origin As Point3d, ByVal Length As Double, ByVal width As Double,
 	ByVal XVector As Vector3d, ByVal YVector As Vector3d) As Point3d()
 
-		Dim gpplPoints() As Point3d = Nothing
+		Dim PlatePoints() As Point3d = Nothing
 
 		' Any other mount type leaves the array as Nothing.
 		Select Case m_WallMountType
 
 			Case eWallMountType.eWallMount_Rectangular
-				ReDim gpplPoints(3)
+				ReDim PlatePoints(3)
 				' Corners go (+L/2,+W/2), (-L/2,+W/2), (-L/2,-W/2), (+L/2,-W/2) around Origin.
 				' For example, L 300 and W 200 gives (150,100), (-150,100), (-150,-100),
 				' (150,-100).
-				gpplPoints(0) = Common.GetPointInDirection(Common.GetPointInDirection(Origin, XVector, Length / 2), YVector, width / 2)
-				gpplPoints(1) = Common.GetPointInDirection(gpplPoints(0), XVector, -Length)
-				gpplPoints(2) = Common.GetPointInDirection(gpplPoints(1), YVector, -width)
-				gpplPoints(3) = Common.GetPointInDirection(gpplPoints(2), XVector, Length)
+				PlatePoints(0) = Common.GetPointInDirection(Common.GetPointInDirection(Origin, XVector, Length / 2), YVector, width / 2)
+				PlatePoints(1) = Common.GetPointInDirection(PlatePoints(0), XVector, -Length)
+				PlatePoints(2) = Common.GetPointInDirection(PlatePoints(1), YVector, -width)
+				PlatePoints(3) = Common.GetPointInDirection(PlatePoints(2), XVector, Length)
 
 			Case eWallMountType.eWallMount_Triangular
-				ReDim gpplPoints(2)
+				ReDim PlatePoints(2)
 				' The base edge runs at -W/2 and the apex sits centred at +W/2. For example, L
 				' 300 and W 200 gives (150,-100), (-150,-100), (0,100).
-				gpplPoints(0) = Common.GetPointInDirection(Common.GetPointInDirection(Origin, XVector, Length / 2), YVector, -width / 2)
-				gpplPoints(1) = Common.GetPointInDirection(gpplPoints(0), XVector, -Length)
-				gpplPoints(2) = Common.GetPointInDirection(Common.GetPointInDirection(gpplPoints(1), YVector, width), XVector, Length / 2)
+				PlatePoints(0) = Common.GetPointInDirection(Common.GetPointInDirection(Origin, XVector, Length / 2), YVector, -width / 2)
+				PlatePoints(1) = Common.GetPointInDirection(PlatePoints(0), XVector, -Length)
+				PlatePoints(2) = Common.GetPointInDirection(Common.GetPointInDirection(PlatePoints(1), YVector, width), XVector, Length / 2)
 
 			Case eWallMountType.eWallMount_Circular
-				ReDim gpplPoints(3)
-				gpplPoints(0) = Common.GetPointInDirection(Common.GetPointInDirection(Origin, XVector, Length / 2), YVector, Length / 2)
-				gpplPoints(1) = Common.GetPointInDirection(gpplPoints(0), XVector, -Length)
-				gpplPoints(2) = Common.GetPointInDirection(gpplPoints(1), YVector, -Length)
-				gpplPoints(3) = Common.GetPointInDirection(gpplPoints(2), XVector, Length)
+				ReDim PlatePoints(3)
+				PlatePoints(0) = Common.GetPointInDirection(Common.GetPointInDirection(Origin, XVector, Length / 2), YVector, Length / 2)
+				PlatePoints(1) = Common.GetPointInDirection(PlatePoints(0), XVector, -Length)
+				PlatePoints(2) = Common.GetPointInDirection(PlatePoints(1), YVector, -Length)
+				PlatePoints(3) = Common.GetPointInDirection(PlatePoints(2), XVector, Length)
 		End Select
 
-		Return gpplPoints
+		Return PlatePoints
 	End Function
 End Class

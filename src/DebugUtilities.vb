@@ -294,14 +294,14 @@ Module DebugUtilities
             ' Open the Block table for read
             Dim modelSpc As BlockTableRecord = CType(AcDb.BlockTableId.GetObject(OpenMode.ForRead), BlockTable).Item(BlockTableRecord.ModelSpace).GetObject(OpenMode.ForWrite)
 
-            Dim Cicl As Circle = Nothing
+            Dim NewCircle As Circle = Nothing
             AddCircle = False
             Try
                 ' The normal is the world Z axis, so the circle lies in a plane parallel to XY
                 ' through pt1.
-                Cicl = New Circle(pt1, New Vector3d(0, 0, 1), Radius)
-                modelSpc.AppendEntity(Cicl)
-                tm.AddNewlyCreatedDBObject(Cicl, True)
+                NewCircle = New Circle(pt1, New Vector3d(0, 0, 1), Radius)
+                modelSpc.AppendEntity(NewCircle)
+                tm.AddNewlyCreatedDBObject(NewCircle, True)
                 tm.Commit()
                 AddCircle = True
             Catch ex As System.Exception

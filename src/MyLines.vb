@@ -33,13 +33,10 @@ Public Class MyLines
 #End Region
 
 #Region "Methods"
-    ''' <summary>
-    ''' Lsp holds the old start so it survives overwriting m_StartPoint.
-    ''' </summary>
     Public Sub SwapEnd()
-        Dim Lsp As New Point3d(m_StartPoint)
+        Dim OldStart As New Point3d(m_StartPoint)
         m_StartPoint = New Point3d(m_EndPoint)
-        m_EndPoint = New Point3d(Lsp)
+        m_EndPoint = New Point3d(OldStart)
     End Sub
 
     ''' <summary>

@@ -302,10 +302,10 @@ Public Class WallRail
         Builder.AddTextBox(Page0, Autodesk.AdvanceSteel.DotNetRoots.DatabaseAccess.AstCrtlDb.Instance.readUPS_PRP(190159), "StandardBendRadius", GetType(Double), Unit.eUnitType.kDistance)
         Builder.AddCheckBox(Page0, Autodesk.AdvanceSteel.DotNetRoots.DatabaseAccess.AstCrtlDb.Instance.readUPS_PRP(190160), "AsPolyBeam")
 
-        Dim AllowedShapes1 As New List(Of String)
-        AllowedShapes1.Add("D")
+        Dim AllowedRodShapes As New List(Of String)
+        AllowedRodShapes.Add("D")
         Builder.AddSelector(Page0, IRuleUIBuilder.eSelectorType.kProfile, Autodesk.AdvanceSteel.DotNetRoots.DatabaseAccess.AstCrtlDb.Instance.readUPS_PRP(190161), "RodProfile",
-                            Common.GetJointsGUIAllowedShapeRestriction("RodProfile", AllowedShapes1))
+                            Common.GetJointsGUIAllowedShapeRestriction("RodProfile", AllowedRodShapes))
 
         Builder.AddTextBox(Page0, Autodesk.AdvanceSteel.DotNetRoots.DatabaseAccess.AstCrtlDb.Instance.readUPS_PRP(190162), "OffsetFromWall", GetType(Double), Unit.eUnitType.kDistance)
         Builder.AddTextBox(Page0, Autodesk.AdvanceSteel.DotNetRoots.DatabaseAccess.AstCrtlDb.Instance.readUPS_PRP(190163), "RodConnectionHeight", GetType(Double), Unit.eUnitType.kDistance)
